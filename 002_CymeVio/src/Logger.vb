@@ -1,5 +1,5 @@
 Imports System.IO
-Imports LanviLix2016
+Imports LanviLix
 
 
 ''' <summary>

@@ -1,4 +1,4 @@
-Imports LanviLix2016
+Imports LanviLix
 
 ''' <summary>
 ''' One logger and mail object shared by the whole service, so every caller shares the logger's stop

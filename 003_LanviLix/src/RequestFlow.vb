@@ -2712,7 +2712,7 @@ L0:
         If Len(vsRecord) = 0 Then
             Exit Function
         End If
-        vsRecord = Replace(vsRecord, Chr$(34), "'", 1)
+        vsRecord = Replace(vsRecord, Chr(34), "'", 1)
         If vbRemoveQuotes Then
             vsRecord = Replace(vsRecord, "'", "", 1)
             vsRecord = Replace(vsRecord, "´", "", 1)

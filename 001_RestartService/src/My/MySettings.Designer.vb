@@ -44,3 +44,17 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.RestartService.My.MySettings
+            Get
+                Return Global.RestartService.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

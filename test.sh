@@ -1,0 +1,20 @@
+#!/bin/bash
+# Installs what is missing from Debian's packages, builds the three parts and runs the tests.
+set -euo pipefail
+cd "$(dirname "$0")"
+
+missing=""
+for package in mono-complete xvfb python3-pyftpdlib; do
+    dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
+done
+if [ -n "$missing" ]; then
+    apt-get update -qq
+    DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing
+fi
+
+# Mono keeps the registry and the event log in folders of this run.
+run=$(mktemp -d)
+export MONO_IOMAP=all MONO_REGISTRY_PATH="$run/registry" MONO_EVENTLOG_TYPE="local:$run/eventlog"
+
+dotnet build All.slnx
+dotnet test All.slnx --no-build

@@ -1,0 +1,100 @@
+Imports Microsoft.Win32
+
+Public Class CymeVioTests
+
+    ''' <summary>
+    ''' Lets a test call the protected OnStart as the service host does.
+    ''' </summary>
+    Private Class StartableService
+        Inherits CymeVio.CymeVio
+        Public Sub Start()
+            OnStart(New String() {})
+        End Sub
+    End Class
+
+    Private ReadOnly moService As New StartableService
+
+    Private Function SetUp(ByVal voFtp As FtpServer, ByVal ParamArray vaDestinations() As String) As String
+        Dim sSource As String = TempFolder()
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\CymeVio", False)
+        Dim oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\CymeVio")
+        oKey.SetValue("SourceFolder", sSource)
+        oKey.SetValue("DebugMode", "Y")
+        For Each sDestination As String In vaDestinations
+            ' Each destination is "folder:password".
+            Dim aParts() As String = sDestination.Split(":"c)
+            Dim oDelivery As RegistryKey = oKey.CreateSubKey("Delivery\" & aParts(0).TrimStart("/"c))
+            oDelivery.SetValue("DeliveryMethod", "FTP")
+            oDelivery.SetValue("Hostname", "127.0.0.1:" & voFtp.Port)
+            oDelivery.SetValue("Passive", "Y")
+            oDelivery.SetValue("RemoteFolder", aParts(0))
+            oDelivery.SetValue("UserName", "cyme")
+            oDelivery.SetValue("Password", aParts(1))
+            Directory.CreateDirectory(Path.Combine(voFtp.Root, aParts(0).TrimStart("/"c)))
+        Next
+        CymeVio.Worker.msRegName = "CymeVio"
+        Return sSource
+    End Function
+
+    <Fact>
+    Public Sub TimerRunDeliversEveryFileToBothDestinationsAndEmptiesSourceFolder()
+        Using oFtp As New FtpServer("cyme", "secret")
+            Dim sSource As String = SetUp(oFtp, "in:secret", "/archive:secret")
+            File.WriteAllText(Path.Combine(sSource, "a.txt"), "first file")
+            File.WriteAllText(Path.Combine(sSource, "b.txt"), "second file")
+
+            CymeVio.Worker.myTimerCallback(Nothing)
+
+            For Each sFolder As String In {"in", "archive"}
+                Assert.Equal("first file", File.ReadAllText(Path.Combine(oFtp.Root, sFolder, "a.txt")))
+                Assert.Equal("second file", File.ReadAllText(Path.Combine(oFtp.Root, sFolder, "b.txt")))
+            Next
+            Assert.Empty(Directory.GetFiles(sSource))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedDestinationKeepsTheFileAndLogsTheError()
+        Using oFtp As New FtpServer("cyme", "secret")
+            Dim sSource As String = SetUp(oFtp, "in:secret", "out:wrong")
+            File.WriteAllText(Path.Combine(sSource, "c.txt"), "kept")
+
+            CymeVio.Worker.myTimerCallback(Nothing)
+
+            Assert.True(File.Exists(Path.Combine(sSource, "c.txt")))
+            Assert.True(File.Exists(Path.Combine(oFtp.Root, "in", "c.txt")))
+            Dim sLog As String = File.ReadAllText(Path.Combine(OutputFolder(), "CymeVio.log"))
+            Assert.Contains("Delivery of " & Path.Combine(sSource, "c.txt") & " to 127.0.0.1:" & oFtp.Port & "/out failed", sLog)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnStartPicksTheTestKeyAndArmsTheTimer()
+        moService.ServiceName = "CymeVio Test"
+        moService.Start()
+        Try
+            Assert.Equal("CymeVio Test", CymeVio.Worker.msRegName)
+            Assert.NotNull(CymeVio.Worker.myTimer)
+        Finally
+            CymeVio.Worker.myTimer.Dispose()
+            CymeVio.Worker.myTimer = Nothing
+            CymeVio.Worker.msRegName = "CymeVio"
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LoggerMovesALogOverTenMillionBytesToBak()
+        Dim sFolder As String = TempFolder()
+        Dim sLog As String = Path.Combine(sFolder, "CymeVio.log")
+        File.WriteAllText(sLog, New String("x"c, 10000001))
+        File.WriteAllText(Path.Combine(sFolder, "CymeVio.bak"), "older backup")
+
+        Dim oLog As New CymeVio.Logger With {.FilePath = sLog}
+        oLog.Write("one more line", New LanviLix.Email, False, True)
+
+        Assert.False(File.Exists(sLog))
+        Dim oBak As New FileInfo(Path.Combine(sFolder, "CymeVio.bak"))
+        Assert.True(oBak.Length > 10000001)
+    End Sub
+
+End Class
