@@ -4,7 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 
 missing=""
-for package in mono-complete xvfb python3-pyftpdlib; do
+for package in mono-complete xvfb python3-pyftpdlib mariadb-server odbc-mariadb unixodbc; do
     dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
 done
 if [ -n "$missing" ]; then
@@ -12,9 +12,13 @@ if [ -n "$missing" ]; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing
 fi
 
-# Mono keeps the registry and the event log in folders of this run.
+# Mono keeps the registry and the event log in folders of this run; MariaDB serves the DSN.
 run=$(mktemp -d)
+chmod 755 "$run"
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$run/registry" MONO_EVENTLOG_TYPE="local:$run/eventlog"
+bash stubs/mariadb/start.sh "$run/db"
+export ODBCINI="$run/db/odbc.ini"
+trap 'kill $(cat "$run/db/mysqld.pid")' EXIT
 
 dotnet build All.slnx
 dotnet test All.slnx --no-build

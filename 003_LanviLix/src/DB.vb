@@ -830,7 +830,7 @@ Public Class DB
 
 
             Case DatabaseBrand.ORACLE
-                moFactory = Providers.OleDb
+                moFactory = Providers.Odbc
                 ' ORACLE uses msDBServer as the DSN name; msDBSource and msDBID are not part of
                 ' this string.
                 cfg = "DSN=" & msDBServer & ";UID=" & msDBUserID & ";PWD=" & msDBUserPass & ";Integrated Security=no"

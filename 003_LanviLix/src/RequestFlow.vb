@@ -1937,6 +1937,7 @@ L0:
             Err.Raise(vlErrorNumber, vsSource, vsError)
             Exit Sub
         Else
+            Me.DB.ConnectionString = Me.DB.GetConnectionString()
             If mvarDatabaseConnection Is Nothing Then
                 mvarDatabaseConnection = Me.DB.Connection
             End If
@@ -1946,7 +1947,6 @@ L0:
                 mvarDatabaseConnection.Close()
             End If
 
-            Me.DB.ConnectionString = Me.DB.GetConnectionString()
             mvarDatabaseConnection.ConnectionString = Me.DB.ConnectionString
             Try
                 mvarDatabaseConnection.Open()
