@@ -1,0 +1,115 @@
+Imports System.Data
+Imports System.Data.Common
+Imports LanviLix
+
+Public Class DbTests
+
+    Private ReadOnly moDB As DB
+
+    Public Sub New()
+        ' The settings are shared by every DB; RF.DB keeps its connection open, so a caller runs
+        ' its statements on a DB of its own.
+        OpenRequestFlow()
+        moDB = New DB
+    End Sub
+
+    Private Function Parameter(ByVal vsName As String, ByVal voValue As Object) As DbParameter
+        Return CType(moDB.CreateParameter(vsName, DbType.String, voValue), DbParameter)
+    End Function
+
+    <Fact>
+    Public Sub ConnectionStringForEachBrand()
+        moDB.DBSource = "source" : moDB.DBServer = "server" : moDB.DBID = "catalog" : moDB.DBUserID = "user" : moDB.DBUserPass = "pass"
+
+        moDB.DBBrand = DB.DatabaseBrand.SQLSERVER
+        Assert.Equal("Data Source=source;server=server;Initial Catalog=catalog;User ID=user;Password=pass", moDB.GetConnectionString())
+        Assert.Equal(DB.Providers.SqlClient, moDB.FactoryProvider)
+        moDB.DBTurnEncryptionOn = True
+        Assert.EndsWith(";Password=pass;Encrypt=yes; TrustServerCertificate=no", moDB.GetConnectionString())
+        moDB.DBTurnEncryptionOn = False
+
+        moDB.DBBrand = DB.DatabaseBrand.ORACLE
+        Assert.Equal("DSN=server;UID=user;PWD=pass;Integrated Security=no", moDB.GetConnectionString())
+        Assert.Equal(DB.Providers.Odbc, moDB.FactoryProvider)
+
+        moDB.DBBrand = DB.DatabaseBrand.ORACLEB
+        Assert.Equal("Data Source=catalog;User ID=user;Password=pass;Persist Security Info=False", moDB.GetConnectionString())
+        Assert.Equal(DB.Providers.OracleClient, moDB.FactoryProvider)
+
+        For Each eBrand As DB.DatabaseBrand In {DB.DatabaseBrand.ACCESS, DB.DatabaseBrand.SQLBASE}
+            moDB.DBBrand = eBrand
+            Dim sMessage As String = Assert.ThrowsAny(Of Exception)(Function() moDB.GetConnectionString()).Message
+            Assert.Equal("Invalid Database Brand specified in Ixletec.ini. Contact Support.  Database Brand: " & eBrand.ToString, sMessage)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ParmAndPrepareRewritePlaceholders()
+        For Each eBrand As DB.DatabaseBrand In {DB.DatabaseBrand.SQLSERVER, DB.DatabaseBrand.ACCESS, DB.DatabaseBrand.ORACLEB}
+            moDB.DBBrand = eBrand
+            Assert.Equal("@Name", DB.Parm("@{Name}"))
+        Next
+        moDB.DBBrand = DB.DatabaseBrand.SQLBASE
+        Assert.Equal("Name", DB.Parm("@{Name}"))
+
+        moDB.DBBrand = DB.DatabaseBrand.ORACLE
+        Dim oCommand As DbCommand = moDB.CreateCommand("SELECT COUNT(*) FROM IDV_REQUESTFLOW WHERE REQUEST_TYPE = @{Type} AND QUEUE_TYPE = @{Queue}")
+        DB.AddParameter(oCommand, "@{Type}", DbType.String, 20)
+        DB.AddParameter(oCommand, "@{Queue}", DbType.String, 10)
+        oCommand.Parameters(0).Value = "LOAN"
+        oCommand.Parameters(1).Value = "B"
+        oCommand.Connection.ConnectionString = moDB.GetConnectionString()
+        oCommand.Connection.Open()
+        Try
+            DB.Prepare(oCommand)
+            Assert.Equal("SELECT COUNT(*) FROM IDV_REQUESTFLOW WHERE REQUEST_TYPE = ? AND QUEUE_TYPE = ?", oCommand.CommandText)
+            Assert.Equal("@Type", oCommand.Parameters(0).ParameterName)
+            Assert.Equal(1L, CLng(oCommand.ExecuteScalar()))
+        Finally
+            oCommand.Connection.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TestConnectionOpensOrRaises()
+        Assert.True(moDB.TestConnection())
+        moDB.DBUserPass = "wrong"
+        Assert.Contains("Error connecting to the Database", Assert.ThrowsAny(Of Exception)(Function() moDB.TestConnection()).Message)
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteFunctionsReadAndWriteTheDatabase()
+        Sql("DELETE FROM ID_AUDIT WHERE REQUEST_NUMBER = 'T0100'")
+        Assert.Equal(1, moDB.ExecuteNonQuery(CommandType.Text, "INSERT INTO ID_AUDIT (REQUEST_NUMBER, TIME_STAMP, ACCESS_USER, NOTE) VALUES (?, NOW(), 'SYSTEM', ?)",
+                                             {Parameter("@REQ", "T0100"), Parameter("@NOTE", "from DB")}))
+        Assert.Equal("from DB", Sql("SELECT NOTE FROM ID_AUDIT WHERE REQUEST_NUMBER = 'T0100'"))
+
+        Const sRequests As String = "SELECT REQUEST_NUMBER, REQUEST_TYPE FROM IDV_REQUESTFLOW ORDER BY REQUEST_NUMBER"
+        Assert.Equal(3L, CLng(moDB.ExecuteScalar(CommandType.Text, "SELECT COUNT(*) FROM IDV_REQUESTFLOW")))
+        Assert.Equal({"R0001", "R0002", "R0003"}, moDB.ExecuteTable(CommandType.Text, sRequests).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Equal(3, moDB.ExecuteDataSet(CommandType.Text, sRequests).Tables(0).Rows.Count)
+        Using oReader As DbDataReader = moDB.ExecuteReader(CommandType.Text, sRequests)
+            Assert.True(oReader.Read())
+            Assert.Equal("R0001", oReader.GetString(0))
+        End Using
+        Assert.Equal("COPY", moDB.ExecuteRow(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = ?", {Parameter("@REQ", "R0002")})(0))
+        Assert.Null(moDB.ExecuteRow(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = 'none'"))
+    End Sub
+
+    <Fact>
+    Public Sub ExcuteAdapterWritesAddedAndChangedRowsBack()
+        Const sGroups As String = "SELECT ACCESS_GROUP, ACCESS_ALL_REQ_GRP, ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP"
+        Dim oTable As DataTable = moDB.ExecuteTable(CommandType.Text, sGroups)
+        oTable.Select("ACCESS_GROUP = 'STAFF'")(0)("ACCESS_BORROW_LEND") = "B"
+        oTable.Rows.Add("GUEST", "N", "L")
+        Try
+            moDB.ExcuteAdapter(oTable, sGroups)
+            Assert.Equal("B", Sql("SELECT ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'STAFF'"))
+            Assert.Equal("L", Sql("SELECT ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'GUEST'"))
+        Finally
+            Sql("UPDATE ID_ACCESS_GROUP SET ACCESS_BORROW_LEND = 'L' WHERE ACCESS_GROUP = 'STAFF'")
+            Sql("DELETE FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'GUEST'")
+        End Try
+    End Sub
+
+End Class
