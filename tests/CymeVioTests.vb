@@ -54,9 +54,14 @@ Public Class CymeVioTests
     End Sub
 
     <Fact>
-    Public Sub FailedDestinationKeepsTheFileAndLogsTheError()
-        Using oFtp As New FtpServer("cyme", "secret")
+    Public Sub FailedDestinationKeepsTheFileAndLogsAndMailsTheError()
+        Using oFtp As New FtpServer("cyme", "secret"), oReceiver As New SmtpReceiver
             Dim sSource As String = SetUp(oFtp, "in:secret", "out:wrong")
+            Dim oKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CymeVio", True)
+            For Each aValue As String() In {({"SendMail", "Y"}), ({"Sender", "cymevio@library.test"}), ({"Recipient", "admin@library.test"}),
+                                            ({"Subject", "CymeVio error"}), ({"Host", "127.0.0.1"}), ({"Port", CStr(oReceiver.Port)})}
+                oKey.SetValue(aValue(0), aValue(1))
+            Next
             File.WriteAllText(Path.Combine(sSource, "c.txt"), "kept")
 
             CymeVio.Worker.myTimerCallback(Nothing)
@@ -64,12 +69,17 @@ Public Class CymeVioTests
             Assert.True(File.Exists(Path.Combine(sSource, "c.txt")))
             Assert.True(File.Exists(Path.Combine(oFtp.Root, "in", "c.txt")))
             Dim sLog As String = File.ReadAllText(Path.Combine(OutputFolder(), "CymeVio.log"))
-            Assert.Contains("Delivery of " & Path.Combine(sSource, "c.txt") & " to 127.0.0.1:" & oFtp.Port & "/out failed", sLog)
+            Dim sError As String = "Delivery of " & Path.Combine(sSource, "c.txt") & " to 127.0.0.1:" & oFtp.Port & "/out failed"
+            Assert.Contains(sError, sLog)
+            Dim sMail As String = oReceiver.WaitFor(1)
+            Assert.Contains("Subject: CymeVio error", sMail)
+            Assert.Contains(sError, sMail)
         End Using
     End Sub
 
     <Fact>
     Public Sub OnStartPicksTheTestKeyAndArmsTheTimer()
+        CymeVio.modServiceGlobals.moMail.SendMail = False
         moService.ServiceName = "CymeVio Test"
         moService.Start()
         Try

@@ -632,12 +632,13 @@ Public Class SMTP
     End Function
 
     ''' <summary>
-    ''' Builds and sends a new MailMessage from the properties. Returns True only after Send
-    ''' completes. Any failure returns False, the Boolean default, with the reason in vsError.
+    ''' Completes the message that AddHeader, AddAttach, AddAttachmentbyData and AddAltView filled
+    ''' from the properties and sends it. Returns True only after Send completes. Any failure
+    ''' returns False, the Boolean default, with the reason in vsError.
     ''' </summary>
     Public Function SendEmailMessage(ByRef vsError As String) As Boolean
         Dim oClient As New SmtpClient()
-        Dim oMessage As New MailMessage()
+        Dim oMessage As MailMessage = moMailMsg
 
         Try
             ' An empty or malformed MailFrom makes MailAddress throw, so nothing is sent.
@@ -688,6 +689,12 @@ Public Class SMTP
                 Case TEXT_ENCODING.TEXT_UTF8
                     oMessage.BodyEncoding = Encoding.UTF8
             End Select
+            ' The body goes out as the first view, which carries BodyTransferEncoding (Mono's
+            ' MailMessage cannot set a body transfer encoding of its own).
+            Dim oBodyView As AlternateView = AlternateView.CreateAlternateViewFromString(oMessage.Body, oMessage.BodyEncoding, If(mbIsBodyHtml, MediaTypeNames.Text.Html, MediaTypeNames.Text.Plain))
+            oBodyView.TransferEncoding = CType(msBodyTransferEncoding, System.Net.Mime.TransferEncoding)
+            oMessage.AlternateViews.Insert(0, oBodyView)
+            oMessage.Body = Nothing
 
             oClient.Host = msServer
             ' SmtpClient rejects a port of 0 or less by throwing. The error is reported through
@@ -738,6 +745,8 @@ Public Class SMTP
             ' Attachment(path) on success, on early return and on error.
             oMessage.Dispose()
             oMessage = Nothing
+            ' The next message starts clean.
+            moMailMsg = New MailMessage
 
 
         End Try
