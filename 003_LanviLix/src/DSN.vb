@@ -15,8 +15,9 @@ Public Class DSN
 
     ''' <summary>
     ''' Returns nonzero on success and zero on failure; SQLInstallerError gives the detail.
+    ''' The attributes go as ANSI bytes: Mono cuts a marshaled string at its first null character.
     ''' </summary>
-    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Int32, ByVal ByValfRequest As Int32, <MarshalAs(VBByRefStr)> ByRef lpszDriver As String, <MarshalAs(VBByRefStr)> ByRef lpszAttributes As String) As Int32
+    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Int32, ByVal ByValfRequest As Int32, <MarshalAs(VBByRefStr)> ByRef lpszDriver As String, ByVal lpszAttributes() As Byte) As Int32
 
     Private Declare Function SQLInstallerError Lib "ODBCCP32.DLL" (ByVal iError As Int32, ByRef pfErrorCode As Int32, ByVal lpszErrorMsg As StringBuilder, ByVal cbErrorMsgMax As Int32, ByRef pcbErrorMsg As Int32) As Int32
 
@@ -132,10 +133,10 @@ Public Class DSN
         sAttributes = builder.ToString()
 
         'First remove the data source
-        iRetCode = SQLConfigDataSource(vbAPINull, 4, msDriver, sAttributes) 'ODBC_REMOVE_DSN
+        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType + 2, msDriver, Encoding.Default.GetBytes(sAttributes)) 'ODBC_REMOVE_DSN or ODBC_REMOVE_SYS_DSN
 
         'Add it back in with the new driver
-        iRetCode = SQLConfigDataSource(vbAPINull, 1, msDriver, sAttributes) 'ODBC_ADD_DSN
+        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType, msDriver, Encoding.Default.GetBytes(sAttributes)) 'ODBC_ADD_DSN or ODBC_ADD_SYS_DSN
 
         ' Only the second call's result decides the outcome; the first call's result is
         ' overwritten.

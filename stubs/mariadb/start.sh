@@ -8,7 +8,8 @@ set -euo pipefail
 mkdir -p "$1/data"
 db_dir=$(realpath "$1")
 db_stubs=$(dirname "$(realpath "${BASH_SOURCE[0]}")")
-db_port=$(python3 -c 'import socket; s = socket.socket(); s.bind(("127.0.0.1", 0)); print(s.getsockname()[1])')
+# MariaDB's own port, so that a DSN with SERVER=127.0.0.1 and no PORT reaches it.
+db_port=3306
 chown -R mysql "$db_dir"
 mysql_install_db --user=mysql --datadir="$db_dir/data" --auth-root-authentication-method=normal >/dev/null
 mysqld --user=mysql --datadir="$db_dir/data" --socket="$db_dir/mysqld.sock" --port="$db_port" \
