@@ -4,7 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 
 missing=""
-for package in mono-complete xvfb python3-pyftpdlib mariadb-server odbc-mariadb unixodbc unixodbc-dev; do
+for package in mono-complete xvfb xauth python3-pyftpdlib mariadb-server odbc-mariadb unixodbc unixodbc-dev; do
     dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
 done
 if [ -n "$missing" ]; then
