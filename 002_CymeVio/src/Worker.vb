@@ -82,11 +82,12 @@ Module Worker
     ''' Sends one file to the current moDelivery; a failure is logged as an error and gives False.
     ''' </summary>
     Private Function Deliver(ByVal vsFile As String) As Boolean
+        Dim sDestination As String = moDelivery.Hostname & DirectoryAdjust(moDelivery.RemoteFolder)
         Try
             If moDelivery.DeliveryMethod <> "FTP" Then
                 Throw New Exception("Unknown DeliveryMethod '" & moDelivery.DeliveryMethod & "'")
             End If
-            Dim sUri As String = "ftp://" & moDelivery.Hostname & DirectoryAdjust(moDelivery.RemoteFolder) & "/" & Path.GetFileName(vsFile)
+            Dim sUri As String = "ftp://" & sDestination & "/" & Path.GetFileName(vsFile)
             Dim oRequest As FtpWebRequest = CType(WebRequest.Create(sUri), FtpWebRequest)
             oRequest.Method = WebRequestMethods.Ftp.UploadFile
             oRequest.UsePassive = moDelivery.Passive
@@ -101,7 +102,7 @@ Module Worker
             End Using
             Return True
         Catch ex As Exception
-            moLog.Write("Delivery of " & vsFile & " to " & moDelivery.Hostname & DirectoryAdjust(moDelivery.RemoteFolder) & " failed: " & ex.Message, moMail, True, True)
+            moLog.Write("Delivery of " & vsFile & " to " & sDestination & " failed: " & ex.Message, moMail, True, True)
             Return False
         End Try
     End Function

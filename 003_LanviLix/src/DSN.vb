@@ -131,12 +131,13 @@ Public Class DSN
         builder.Append(vbNullChar)
 
         sAttributes = builder.ToString()
+        Dim bAttributes() As Byte = Encoding.Default.GetBytes(sAttributes)
 
         'First remove the data source
-        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType + 2, msDriver, Encoding.Default.GetBytes(sAttributes)) 'ODBC_REMOVE_DSN or ODBC_REMOVE_SYS_DSN
+        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType + 2, msDriver, bAttributes) 'ODBC_REMOVE_DSN or ODBC_REMOVE_SYS_DSN
 
         'Add it back in with the new driver
-        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType, msDriver, Encoding.Default.GetBytes(sAttributes)) 'ODBC_ADD_DSN or ODBC_ADD_SYS_DSN
+        iRetCode = SQLConfigDataSource(vbAPINull, moDSNType, msDriver, bAttributes) 'ODBC_ADD_DSN or ODBC_ADD_SYS_DSN
 
         ' Only the second call's result decides the outcome; the first call's result is
         ' overwritten.
