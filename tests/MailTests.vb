@@ -11,8 +11,6 @@ Public Class MailTests
 
     <Fact>
     Public Sub SendEmailMessageCarriesEverythingAddedToIt()
-        Dim sFile As String = Path.Combine(TempFolder(), "list.txt")
-        File.WriteAllText(sFile, "file attachment")
         Dim oSmtp As SMTP = NewSmtp()
         oSmtp.CC = "copy@library.test"
         oSmtp.ReplyTo = "answers@library.test"
@@ -20,12 +18,6 @@ Public Class MailTests
         oSmtp.Body = "Body text"
         oSmtp.BodyEncoding = SMTP.TEXT_ENCODING.TEXT_UTF8
         oSmtp.BodyTransferEncoding = SMTP.TRANSFER_ENCODING.SevenBit
-        Assert.True(oSmtp.AddAttachment(sFile))
-        Assert.True(oSmtp.AddAttachmentbyData("data attachment", "data.txt"))
-        Assert.True(oSmtp.AddAttach(New SMTP.Attach With {.Body = "body attachment", .Attachname = "body.txt", .TransferEncoding = SMTP.Attach.TRANSFER_ENCODING.SevenBit}))
-        Dim oStreamAttach As New SMTP.Attach With {.ContentStream = Text.Encoding.ASCII.GetBytes("%PDF stream"), .Attachname = "stream.pdf", .TransferEncoding = SMTP.Attach.TRANSFER_ENCODING.Base64}
-        Assert.True(oStreamAttach.AddContentType(New SMTP.ContentType With {.MediaType = SMTP.MEDIA_TYPE.Application_Pdf, .Name = "stream.pdf"}))
-        Assert.True(oSmtp.AddAttach(oStreamAttach))
         Assert.True(oSmtp.AddAltView(New SMTP.AltView With {.Body = "<b>html view</b>", .TransferEncoding = SMTP.TRANSFER_ENCODING.SevenBit}))
         Assert.True(oSmtp.AddHeader("X-Request", "R0001"))
 
@@ -38,19 +30,27 @@ Public Class MailTests
         Assert.Contains("Subject: Your loan", sMessage)
         Assert.Contains("X-Request: R0001", sMessage)
         Assert.Contains("content-transfer-encoding: 7bit" & vbLf & vbLf & "body text", sMessage.ToLowerInvariant())
-        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("file attachment")), sMessage)
-        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("data attachment")), sMessage)
-        Assert.Contains("body attachment", sMessage)
-        Assert.Contains("application/pdf", sMessage)
-        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%PDF stream")), sMessage)
         Assert.Contains("<b>html view</b>", sMessage)
 
-        ' The next message starts clean, but for the queued file.
-        oSmtp.AddAttachment("")
+        ' The next message starts clean; beside attachments the body is still a text part of its own.
+        Dim sFile As String = Path.Combine(TempFolder(), "list.txt")
+        File.WriteAllText(sFile, "file attachment")
+        Assert.True(oSmtp.AddAttachment(sFile))
+        Assert.True(oSmtp.AddAttachmentbyData("data attachment", "data.txt"))
+        Assert.True(oSmtp.AddAttach(New SMTP.Attach With {.Body = "body attachment", .Attachname = "body.txt", .TransferEncoding = SMTP.Attach.TRANSFER_ENCODING.SevenBit}))
+        Dim oStreamAttach As New SMTP.Attach With {.ContentStream = Text.Encoding.ASCII.GetBytes("%PDF stream"), .Attachname = "stream.pdf", .TransferEncoding = SMTP.Attach.TRANSFER_ENCODING.Base64}
+        Assert.True(oStreamAttach.AddContentType(New SMTP.ContentType With {.MediaType = SMTP.MEDIA_TYPE.Application_Pdf, .Name = "stream.pdf"}))
+        Assert.True(oSmtp.AddAttach(oStreamAttach))
+        Assert.True(oSmtp.AddAltView(New SMTP.AltView With {.Body = "second view"}))
         Assert.True(oSmtp.SendEmailMessage(sError), sError)
-        Dim sSecond As String = moReceiver.WaitFor(2)
-        Assert.DoesNotContain("X-Request", sSecond)
-        Assert.DoesNotContain("html view", sSecond)
+
+        Dim oMime As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.UTF8.GetBytes(moReceiver.WaitFor(2))))
+        Assert.Null(oMime.Headers("X-Request"))
+        Assert.Equal("Body text", oMime.TextBody.Trim())
+        Assert.Equal({"Body text", "second view"}, oMime.BodyParts.OfType(Of MimeKit.MimePart).Where(Function(p) Not p.IsAttachment).Select(Function(p) New StreamReader(p.Content.Open()).ReadToEnd().Trim()))
+        Assert.Equal({"data.txt=data attachment", "body.txt=body attachment", "stream.pdf=%PDF stream", "list.txt=file attachment"},
+                     oMime.Attachments.OfType(Of MimeKit.MimePart).Select(Function(p) p.FileName & "=" & New StreamReader(p.Content.Open()).ReadToEnd().Trim()))
+        Assert.Equal("application/pdf", oMime.Attachments.ElementAt(2).ContentType.MimeType)
     End Sub
 
     <Fact>
@@ -114,18 +114,17 @@ Public Class MailTests
         File.WriteAllText(sFile, "report lines")
 
         Assert.True(RF.ID_SendMailNotification("Request R0001 is late", , , , , sFile), RF.LastErrorMessage)
-        Dim sMessage As String = moReceiver.WaitFor(1)
-        Assert.Equal({"staff@library.test", "boss@library.test"}, moReceiver.Recipients(0))
-        Assert.Contains("Subject: Message from: Request Queue", sMessage)
-        Assert.Contains("Request R0001 is late", sMessage)
-        Assert.Contains("report.txt", sMessage)
-        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("report lines")), sMessage)
-
         Assert.True(RF.ID_SendMailNotification("With data", , , "Data", , , "string lines", "lines.txt"), RF.LastErrorMessage)
-        sMessage = moReceiver.WaitFor(2)
-        Assert.Contains("Subject: Data", sMessage)
-        Assert.Contains("lines.txt", sMessage)
-        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("string lines")), sMessage)
+        Assert.Equal({"staff@library.test", "boss@library.test"}, moReceiver.Recipients(0))
+        ' Each arrives with its body as a text part and its attachment intact.
+        For Each aExpected As String() In {({"1", "Message from: Request Queue", "Request R0001 is late", "report.txt=report lines"}),
+                                           ({"2", "Data", "With data", "lines.txt=string lines"})}
+            Dim oMime As MimeKit.MimeMessage = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.UTF8.GetBytes(moReceiver.WaitFor(CInt(aExpected(0))))))
+            Assert.Equal(aExpected(1), oMime.Subject)
+            ' Beside an attachment Mono writes the body with the BOM of Encoding.Default (UTF-8 here).
+            Assert.Equal(aExpected(2), oMime.TextBody.Trim().TrimStart(ChrW(&HFEFF)))
+            Assert.Equal({aExpected(3)}, oMime.Attachments.OfType(Of MimeKit.MimePart).Select(Function(p) p.FileName & "=" & New StreamReader(p.Content.Open()).ReadToEnd().Trim()))
+        Next
 
         OpenRequestFlow()
         Assert.False(RF.ID_SendMailNotification("No host"))

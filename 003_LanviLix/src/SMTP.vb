@@ -689,12 +689,6 @@ Public Class SMTP
                 Case TEXT_ENCODING.TEXT_UTF8
                     oMessage.BodyEncoding = Encoding.UTF8
             End Select
-            ' The body goes out as the first view, which carries BodyTransferEncoding (Mono's
-            ' MailMessage cannot set a body transfer encoding of its own).
-            Dim oBodyView As AlternateView = AlternateView.CreateAlternateViewFromString(oMessage.Body, oMessage.BodyEncoding, If(mbIsBodyHtml, MediaTypeNames.Text.Html, MediaTypeNames.Text.Plain))
-            oBodyView.TransferEncoding = CType(msBodyTransferEncoding, System.Net.Mime.TransferEncoding)
-            oMessage.AlternateViews.Insert(0, oBodyView)
-            oMessage.Body = Nothing
 
             oClient.Host = msServer
             ' SmtpClient rejects a port of 0 or less by throwing. The error is reported through
@@ -728,6 +722,16 @@ Public Class SMTP
                 Next
             End If
 
+            ' Without attachments the body goes out as the first view, which carries
+            ' BodyTransferEncoding (Mono's MailMessage cannot set a body transfer encoding of its
+            ' own). Beside an attachment it stays the Body: Mono's SmtpClient writes the views of a
+            ' mixed message as a proper part only after a Body, and picks the body's encoding itself.
+            If oMessage.Attachments.Count = 0 Then
+                Dim oBodyView As AlternateView = AlternateView.CreateAlternateViewFromString(oMessage.Body, oMessage.BodyEncoding, If(mbIsBodyHtml, MediaTypeNames.Text.Html, MediaTypeNames.Text.Plain))
+                oBodyView.TransferEncoding = CType(msBodyTransferEncoding, System.Net.Mime.TransferEncoding)
+                oMessage.AlternateViews.Insert(0, oBodyView)
+                oMessage.Body = Nothing
+            End If
 
             oClient.Send(oMessage)
 
