@@ -98,17 +98,18 @@ Public Class DbTests
 
     <Fact>
     Public Sub ExcuteAdapterWritesAddedAndChangedRowsBack()
-        Const sGroups As String = "SELECT ACCESS_GROUP, ACCESS_ALL_REQ_GRP, ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP"
-        Dim oTable As DataTable = moDB.ExecuteTable(CommandType.Text, sGroups)
-        oTable.Select("ACCESS_GROUP = 'STAFF'")(0)("ACCESS_BORROW_LEND") = "B"
-        oTable.Rows.Add("GUEST", "N", "L")
+        Sql("INSERT INTO ID_AUDIT (REQUEST_NUMBER, TIME_STAMP, ACCESS_USER, NOTE) VALUES ('A0001', NOW(), 'SYSTEM', 'first')")
+        Const sAudit As String = "SELECT AUDIT_ID, REQUEST_NUMBER, TIME_STAMP, ACCESS_USER, NOTE FROM ID_AUDIT WHERE REQUEST_NUMBER = 'A0001'"
+        Dim oTable As DataTable = moDB.ExecuteTable(CommandType.Text, sAudit)
+        oTable.Rows(0)("NOTE") = "changed"
+        oTable.Rows.Add(DBNull.Value, "A0001", Date.Now, "SYSTEM", "added")
         Try
-            moDB.ExcuteAdapter(oTable, sGroups)
-            Assert.Equal("B", Sql("SELECT ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'STAFF'"))
-            Assert.Equal("L", Sql("SELECT ACCESS_BORROW_LEND FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'GUEST'"))
+            Dim lngMaxID As Long = 0
+            Assert.True(moDB.ExcuteAdapter(oTable, sAudit, lngMaxID))
+            Assert.Equal("added", Sql("SELECT NOTE FROM ID_AUDIT WHERE AUDIT_ID = ?", lngMaxID))
+            Assert.Equal("changed", Sql("SELECT NOTE FROM ID_AUDIT WHERE AUDIT_ID = ?", oTable.Rows(0)("AUDIT_ID")))
         Finally
-            Sql("UPDATE ID_ACCESS_GROUP SET ACCESS_BORROW_LEND = 'L' WHERE ACCESS_GROUP = 'STAFF'")
-            Sql("DELETE FROM ID_ACCESS_GROUP WHERE ACCESS_GROUP = 'GUEST'")
+            Sql("DELETE FROM ID_AUDIT WHERE REQUEST_NUMBER = 'A0001'")
         End Try
     End Sub
 

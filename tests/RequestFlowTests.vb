@@ -17,11 +17,20 @@ Public Class RequestFlowTests
     End Sub
 
     <Fact>
-    Public Sub NoIxletecIniGivesError1000()
+    Public Sub NoIxletecIniGivesError1000AndAMissingSetting1001()
         Statics.RF = Nothing
         Statics.IxletecRoot = TempFolder()
         Dim oError As Exception = Assert.ThrowsAny(Of Exception)(Function() Statics.RF)
         Assert.Contains("Error accessing the 'IXLETEC.INI' file", oError.Message)
+
+        Dim sRoot As String = OpenRequestFlow()
+        Dim sIni As String = Path.Combine(sRoot, "Ixletec.INI")
+        File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("CustomerID=1000", ""))
+        Statics.RF = Nothing
+        Statics.IxletecRoot = sRoot
+        oError = Assert.ThrowsAny(Of Exception)(Function() Statics.RF)
+        Assert.Contains("Mandatory Setting Missing. Contact Support.", oError.Message)
+        Assert.Contains("[System Settings] : CustomerID", oError.Message)
     End Sub
 
     <Fact>
@@ -124,6 +133,13 @@ Public Class RequestFlowTests
 
         Assert.False(RF.ID_AddAuditRecord("T0001", "BL", "V", "SYSTEM"))
         Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM ID_AUDIT WHERE REQUEST_NUMBER = 'T0001'")))
+
+        ' An insert that the database refuses does not stop the next one.
+        Assert.False(RF.ID_AddAuditRecord(New String("T"c, 21), "B", "V", "SYSTEM"))
+        Assert.True(RF.ID_AddAuditRecord("T0001", "C", "V", "SYSTEM"))
+        RF.AddAuditRecord(New String("T"c, 21), "B", "V", "SYSTEM")
+        RF.AddAuditRecord("T0001", "D", "V", "SYSTEM")
+        Assert.Equal("CD", Sql("SELECT GROUP_CONCAT(STAT_LOCATION ORDER BY STAT_LOCATION SEPARATOR '') FROM ID_AUDIT WHERE REQUEST_NUMBER = 'T0001' AND STAT_LOCATION <> 'B'"))
     End Sub
 
     <Fact>

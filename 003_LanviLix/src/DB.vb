@@ -733,9 +733,12 @@ Public Class DB
 
             'Set the DataAdapter SELECT Command Text to fetch the identity
             da.SelectCommand.CommandText = "SELECT @@IDENTITY"
+            Dim oIdentity As Object = da.SelectCommand.ExecuteScalar()
+            If Not IsDBNull(oIdentity) Then lngMaxID = CLng(oIdentity)
 
             'Commit the transaction
             trans.Commit()
+            ExcuteAdapter = True
 
         Catch ex As Data.Common.DbException
 

@@ -1933,8 +1933,9 @@ L0:
         End If
 
 
-        If vlErrorNumber <> 0 Then
-            Err.Raise(vlErrorNumber, vsSource, vsError)
+        If vsError <> "" Then
+            vlErrorNumber = 1001
+            Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, vsError))
             Exit Sub
         Else
             Me.DB.ConnectionString = Me.DB.GetConnectionString()
@@ -2871,8 +2872,6 @@ L0:
                          vsnote & ")")
                 End If
                 insAuditCmd.ExecuteNonQuery()
-                insAuditCmd.Dispose()
-                insAuditCmd = Nothing
             Catch ex As Exception
                 Dim errNo As Integer = Err.Number
                 vsSource = vsSource & " - " & SQLErrorMessage
@@ -2882,6 +2881,10 @@ L0:
                 End If
                 Err.Raise(errNo, vsSource, SQLErrorMessage & vbCrLf & "Database Statement: " & insAuditCmd.CommandText)
                 Exit Function
+            Finally
+                ' Let go after a failed insert too, so the next call builds its own INSERT.
+                If insAuditCmd IsNot Nothing Then insAuditCmd.Dispose()
+                insAuditCmd = Nothing
             End Try
             Return True
 
@@ -2976,8 +2979,6 @@ L0:
                 End If
                 ID_WriteLogEntry("insAuditCmd: " & vsValues, "", vsSource)
                 Dim reccnt As Long = insAuditCmd.ExecuteNonQuery()
-                insAuditCmd.Dispose()
-                insAuditCmd = Nothing
                 If (reccnt = 0) Then
                     Throw New Exception("Unable to Add Audit Record for Request Number - " & vsRequestNumber)
                 End If
@@ -2990,6 +2991,10 @@ L0:
                 ID_WriteLogEntry(SQLErrorMessage & vbCrLf & "Database Statement: " & vsValues, "", vsSource)
                 Err.Raise(errNo, vsSource, SQLErrorMessage & vbCrLf & "Database Statement: " & vsValues)
                 Exit Sub
+            Finally
+                ' Let go after a failed insert too, so the next call builds its own INSERT.
+                If insAuditCmd IsNot Nothing Then insAuditCmd.Dispose()
+                insAuditCmd = Nothing
             End Try
 
         Catch ex As Exception
