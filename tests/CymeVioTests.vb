@@ -40,14 +40,19 @@ Public Class CymeVioTests
     Public Sub TimerRunDeliversEveryFileToBothDestinationsAndEmptiesSourceFolder()
         Using oFtp As New FtpServer("cyme", "secret")
             Dim sSource As String = SetUp(oFtp, "in:secret", "/archive:secret")
-            File.WriteAllText(Path.Combine(sSource, "a.txt"), "first file")
-            File.WriteAllText(Path.Combine(sSource, "b.txt"), "second file")
+            ' A '#' or a %-escape in the name stays part of the name on the server.
+            Dim aFiles() As String = {"a.txt", "inv#1.txt", "inv#2.txt", "a%20b.txt"}
+            For Each sFile As String In aFiles
+                File.WriteAllText(Path.Combine(sSource, sFile), "content of " & sFile)
+            Next
 
             CymeVio.Worker.myTimerCallback(Nothing)
 
             For Each sFolder As String In {"in", "archive"}
-                Assert.Equal("first file", File.ReadAllText(Path.Combine(oFtp.Root, sFolder, "a.txt")))
-                Assert.Equal("second file", File.ReadAllText(Path.Combine(oFtp.Root, sFolder, "b.txt")))
+                Assert.Equal(aFiles.OrderBy(Function(f) f), Directory.GetFiles(Path.Combine(oFtp.Root, sFolder)).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+                For Each sFile As String In aFiles
+                    Assert.Equal("content of " & sFile, File.ReadAllText(Path.Combine(oFtp.Root, sFolder, sFile)))
+                Next
             Next
             Assert.Empty(Directory.GetFiles(sSource))
         End Using
@@ -85,6 +90,7 @@ Public Class CymeVioTests
         Try
             Assert.Equal("CymeVio Test", CymeVio.Worker.msRegName)
             Assert.NotNull(CymeVio.Worker.myTimer)
+            Assert.Contains("Starting service... Version: ", File.ReadAllText(Path.Combine(OutputFolder(), "CymeVio Test.log")))
         Finally
             CymeVio.Worker.myTimer.Dispose()
             CymeVio.Worker.myTimer = Nothing

@@ -13,13 +13,15 @@ Public Class CymeVio
         Dim loModuleAutoResetEvent = New AutoResetEvent(False)
         Try
 
-            ' Goes to the event log and, because vbEventViewer is True, to the file as well.
-            moLog.Write("Starting service... Version: " & My.Application.Info.Version.ToString(), moMail, True, False)
             ' IndexOf > 0 skips a name that starts with "Test". Only a later occurrence changes
             ' Worker.msRegName.
             If ServiceName.IndexOf("Test") > 0 Then
                 Worker.msRegName = "CymeVio Test"
             End If
+            ' The file the Worker writes to, set before the first line goes into it.
+            Worker.SetLogPath()
+            ' Goes to the event log and, because vbEventViewer is True, to the file as well.
+            moLog.Write("Starting service... Version: " & My.Application.Info.Version.ToString(), moMail, True, False)
             ' One-shot timer: the first callback fires after 10,000 ms and never repeats on its
             ' own. Keeping it in Worker.myTimer holds a reference so it is not collected.
             Worker.myTimer = New Threading.Timer(New TimerCallback(AddressOf Worker.myTimerCallback), loModuleAutoResetEvent, 10000, Timeout.Infinite)

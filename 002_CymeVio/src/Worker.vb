@@ -15,7 +15,7 @@ Module Worker
 
     Public Sub myTimerCallback(ByVal state As Object)
         Try
-            moLog.FilePath = Path.Combine(Path.GetDirectoryName(GetType(Worker).Assembly.Location), msRegName & ".log")
+            SetLogPath()
             Dim sSourceFolder As String = LoadSettings()
             moLog.Write("Delivering the files of " & sSourceFolder & " to " & maDelivery.Count & " destination(s)...", moMail, False, mbDebugMode)
 
@@ -35,6 +35,13 @@ Module Worker
         Finally
             If myTimer IsNot Nothing Then myTimer.Change(10000, Timeout.Infinite)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Points the log at msRegName.log beside the exe.
+    ''' </summary>
+    Public Sub SetLogPath()
+        moLog.FilePath = Path.Combine(Path.GetDirectoryName(GetType(Worker).Assembly.Location), msRegName & ".log")
     End Sub
 
     ''' <summary>
@@ -87,7 +94,8 @@ Module Worker
             If moDelivery.DeliveryMethod <> "FTP" Then
                 Throw New Exception("Unknown DeliveryMethod '" & moDelivery.DeliveryMethod & "'")
             End If
-            Dim sUri As String = "ftp://" & sDestination & "/" & Path.GetFileName(vsFile)
+            ' Escaped, so that a '#' or '%' in the name reaches the server as part of the name.
+            Dim sUri As String = "ftp://" & sDestination & "/" & Uri.EscapeDataString(Path.GetFileName(vsFile))
             Dim oRequest As FtpWebRequest = CType(WebRequest.Create(sUri), FtpWebRequest)
             oRequest.Method = WebRequestMethods.Ftp.UploadFile
             oRequest.UsePassive = moDelivery.Passive
