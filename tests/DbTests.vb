@@ -88,12 +88,42 @@ Public Class DbTests
         Assert.Equal(3L, CLng(moDB.ExecuteScalar(CommandType.Text, "SELECT COUNT(*) FROM IDV_REQUESTFLOW")))
         Assert.Equal({"R0001", "R0002", "R0003"}, moDB.ExecuteTable(CommandType.Text, sRequests).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
         Assert.Equal(3, moDB.ExecuteDataSet(CommandType.Text, sRequests).Tables(0).Rows.Count)
-        Using oReader As DbDataReader = moDB.ExecuteReader(CommandType.Text, sRequests)
+
+        ' A reader's connection closes with the reader, or at once when the statement fails.
+        Dim iConnections As Integer = Connections()
+        Dim aRequest() As DbParameter = {Parameter("@REQ", "R0002")}
+        Using oReader As DbDataReader = moDB.ExecuteReader(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = ?", aRequest)
             Assert.True(oReader.Read())
-            Assert.Equal("R0001", oReader.GetString(0))
+            Assert.Equal("COPY", oReader.GetString(0))
         End Using
-        Assert.Equal("COPY", moDB.ExecuteRow(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = ?", {Parameter("@REQ", "R0002")})(0))
+        Assert.ThrowsAny(Of Exception)(Function() moDB.ExecuteReader(CommandType.Text, "SELECT NO_SUCH_COLUMN FROM IDV_REQUESTFLOW"))
+        Assert.Equal(iConnections, Connections(iConnections))
+        ' The reader's parameters serve the next command.
+        Assert.Equal("COPY", moDB.ExecuteRow(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = ?", aRequest)(0))
         Assert.Null(moDB.ExecuteRow(CommandType.Text, "SELECT REQUEST_TYPE FROM IDV_REQUESTFLOW WHERE REQUEST_NUMBER = 'none'"))
+    End Sub
+
+    ''' <summary>
+    ''' The sessions of the database user, waiting a moment for closed ones to go.
+    ''' </summary>
+    Private Function Connections(Optional ByVal viExpected As Integer = -1) As Integer
+        For i As Integer = 1 To 20
+            Connections = CInt(Sql("SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE USER = 'ixletec'"))
+            If viExpected < 0 OrElse Connections = viExpected Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+    End Function
+
+    <Fact>
+    Public Sub ExecuteUsesTheProviderOfTheBrandSetBeforeIt()
+        ' SQLSERVER's provider was the last one set; ORACLE is set before a new DB's first call.
+        For Each oCall As Func(Of DB, Object) In {Function(d As DB) d.ExecuteScalar(CommandType.Text, "SELECT COUNT(*) FROM IDV_REQUESTFLOW"),
+                                                  Function(d As DB) d.ExecuteDataSet(CommandType.Text, "SELECT * FROM IDV_REQUESTFLOW").Tables(0).Rows.Count}
+            moDB.DBBrand = DB.DatabaseBrand.SQLSERVER
+            moDB.GetConnectionString()
+            moDB.DBBrand = DB.DatabaseBrand.ORACLE
+            Assert.Equal(3L, CLng(oCall(New DB)))
+        Next
     End Sub
 
     <Fact>

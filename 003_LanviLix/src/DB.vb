@@ -19,8 +19,8 @@ Public Class DB
     Private Shared msDBPath As String
     Private Shared mbDBTurnEncryptionOn As Boolean
     ''' <summary>
-    ''' This default stands only until GetConnectionString runs, which sets the provider from
-    ''' DBBrand.
+    ''' This default stands only until DBBrand is set or GetConnectionString runs; both set the
+    ''' provider from the brand.
     ''' </summary>
     Private Shared moFactory As Providers = Providers.SqlClient
 
@@ -66,6 +66,13 @@ Public Class DB
         End Get
         Set(ByVal value As DatabaseBrand)
             miDBBrand = value
+            ' The provider follows the brand at once, as GetConnectionString sets it, so a connection
+            ' or factory made before that call fits the brand's connection string.
+            Select Case value
+                Case DatabaseBrand.SQLSERVER : moFactory = Providers.SqlClient
+                Case DatabaseBrand.ORACLE : moFactory = Providers.Odbc
+                Case DatabaseBrand.ORACLEB : moFactory = Providers.OracleClient
+            End Select
         End Set
     End Property
     Public Property DBSource() As String
@@ -117,7 +124,7 @@ Public Class DB
         End Set
     End Property
     ''' <summary>
-    ''' Any value set here is replaced on the next GetConnectionString call.
+    ''' Any value set here is replaced on the next DBBrand change or GetConnectionString call.
     ''' </summary>
     Public Property FactoryProvider() As Providers
         Get
@@ -257,8 +264,7 @@ Public Class DB
 
         'Returns the current database connection
         mvarConnection = Connection
-        ' Connection is read before GetConnectionString runs, so a provider chosen there takes
-        ' effect only for connections created afterwards.
+        ' Connection is created once, from the provider of the brand set at that time.
         cmd = mvarConnection.CreateCommand
         ' The connection string is assigned on every call while the connection is closed.
         ' SqlClient rejects a change to it on an open connection, which is why Finally closes it
@@ -573,9 +579,9 @@ Public Class DB
 
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
-        ' Each reader gets its own connection, opened by PrepareCommand and not closed here.
-        ' ExecuteReader runs without CommandBehavior.CloseConnection, so closing the returned
-        ' reader leaves this connection open.
+        ' Each reader gets its own connection, opened by PrepareCommand. ExecuteReader runs with
+        ' CommandBehavior.CloseConnection, so closing the returned reader closes this connection;
+        ' on an error it is closed here.
         Dim mvarConnection As Data.Common.DbConnection = factory.CreateConnection()
 
         'Set the connection string
@@ -589,22 +595,25 @@ Public Class DB
             PrepareCommand(cmd, mvarConnection, cmdType, cmdText, cmdParms)
 
             'Execute the reader
-            Dim dbRdr As Data.Common.DbDataReader = cmd.ExecuteReader()
+            Dim dbRdr As Data.Common.DbDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             cmd.Parameters.Clear()
 
             'If we passed in parameters, set the command
             If Not IsNothing(cmdParms) Then
-                'Loop through each parameter and add to the command's parameters collection
+                ' Only output parameters go back, for the reader to fill when it closes; input
+                ' parameters stay free for the caller's next command.
                 For Each p As Data.Common.DbParameter In cmdParms
-                    cmd.Parameters.Add(p)
+                    If p.Direction <> ParameterDirection.Input Then cmd.Parameters.Add(p)
                 Next
             End If
             'Return the reader.
             Return dbRdr
 
         Catch ex As Data.Common.DbException
+            mvarConnection.Close()
             Throw New Exception("SQL Exception ", ex)
         Catch ex As Exception
+            mvarConnection.Close()
             Throw New Exception("ExecuteReader", ex)
         Finally
 
