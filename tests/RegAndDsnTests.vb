@@ -38,6 +38,7 @@ Public Class RegAndDsnTests
         Dim oDSN As New DSN With {.DSN = "dsn_user", .Driver = "MariaDB Unicode", .SERVER = "127.0.0.1", .DATABASE = "lanvilix", .Description = "made by DSN", .Encryption = "N"}
         Assert.True(oDSN.CreateODBCDSN())
         oDSN.Description = "made again"
+        oDSN.Encryption = Nothing
         Assert.True(oDSN.CreateODBCDSN())
 
         Dim sUserIni As String = Environment.GetEnvironmentVariable("ODBCINI")

@@ -150,8 +150,13 @@ Public Class DSN
 
             'Opens it with WriteKey true allows for SetValue
             Dim yKey4 As RegistryKey = yKey3.OpenSubKey(msDSN, True)
-            ' SetValue with a String stores the value as a registry string.
-            If yKey4 IsNot Nothing Then yKey4.SetValue("Encrypt", msEncryption)
+            ' SetValue with a String stores the value as a registry string. Without an Encryption
+            ' no Encrypt value is written.
+            If yKey4 IsNot Nothing AndAlso msEncryption IsNot Nothing Then yKey4.SetValue("Encrypt", msEncryption)
+            If yKey4 IsNot Nothing Then yKey4.Close()
+            yKey3.Close()
+            yKey2.Close()
+            yKey.Close()
 
 
             'Use the registry to write the Encrypt value of the DSN
@@ -161,7 +166,11 @@ Public Class DSN
             yKey3 = yKey2.OpenSubKey("ODBC.INI")
 
             yKey4 = yKey3.OpenSubKey(msDSN, True)
-            If yKey4 IsNot Nothing Then yKey4.SetValue("Encrypt", msEncryption)
+            If yKey4 IsNot Nothing AndAlso msEncryption IsNot Nothing Then yKey4.SetValue("Encrypt", msEncryption)
+            If yKey4 IsNot Nothing Then yKey4.Close()
+            yKey3.Close()
+            yKey2.Close()
+            yKey.Close()
 
             Return True
         Else
