@@ -46,8 +46,8 @@ Public Class Reg
 
     Public Function WriteValue(ByVal ParentKey As RegistryKey, ByVal SubKey As String, _
                                ByVal ValueName As String, ByVal Value As Object) As Boolean
+        Dim theSubKey As RegistryKey = Nothing
         Try
-            Dim theSubKey As RegistryKey
             theSubKey = ParentKey.OpenSubKey(SubKey, True)
             ' A missing key is created. SetValue picks the registry value kind from the .NET type
             ' of Value.
@@ -56,16 +56,17 @@ Public Class Reg
             WriteValue = True
         Catch Ex As Exception
             WriteValue = False
+        Finally
+            If theSubKey IsNot Nothing Then theSubKey.Close()
         End Try
     End Function
 
     Public Function ReadValue(ByVal ParentKey As RegistryKey, ByVal SubKey As String, _
                               ByVal ValueName As String, ByRef Value As Object) As Boolean
+        Dim theSubKey As RegistryKey = Nothing
         Try
-            Dim theSubKey As RegistryKey
-            ' The key is opened for writing even to read, so a key that cannot be opened writable
-            ' returns False.
-            theSubKey = ParentKey.OpenSubKey(SubKey, True)
+            ' Opened for reading only, so a key that is readable but not writable is read too.
+            theSubKey = ParentKey.OpenSubKey(SubKey)
             If theSubKey Is Nothing Then Throw New Exception("The registry key does not exist")
             ' A missing value name still returns True, with Value set to Nothing.
             Value = theSubKey.GetValue(ValueName)
@@ -73,13 +74,15 @@ Public Class Reg
         Catch Ex As Exception
             ReadValue = False
 
+        Finally
+            If theSubKey IsNot Nothing Then theSubKey.Close()
         End Try
     End Function
 
     Public Function DeleteValue(ByVal ParentKey As RegistryKey, ByVal SubKey As String, _
                                 ByVal ValueName As String) As Boolean
+        Dim theSubKey As RegistryKey = Nothing
         Try
-            Dim theSubKey As RegistryKey
             theSubKey = ParentKey.OpenSubKey(SubKey, True)
             If Not theSubKey Is Nothing Then
                 ' A missing value name throws here and comes back as False.
@@ -90,6 +93,8 @@ Public Class Reg
             End If
         Catch Ex As Exception
             DeleteValue = False
+        Finally
+            If theSubKey IsNot Nothing Then theSubKey.Close()
         End Try
     End Function
 
@@ -107,7 +112,7 @@ Public Class Reg
     Public Function CreateSubKey(ByVal ParentKey As RegistryKey, ByVal SubKey As String) As Boolean
         Try
             ' Returns True whether the key was created or already existed.
-            ParentKey.CreateSubKey(SubKey)
+            ParentKey.CreateSubKey(SubKey).Close()
             CreateSubKey = True
         Catch Ex As Exception
             CreateSubKey = False
@@ -115,8 +120,8 @@ Public Class Reg
     End Function
 
     Public Function GetAllSubKeys(ByVal ParentKey As RegistryKey, ByVal SubKey As String, ByRef strSubKeys As String()) As Boolean
+        Dim TheKey As RegistryKey = Nothing
         Try
-            Dim TheKey As RegistryKey
             TheKey = ParentKey.OpenSubKey(SubKey)
             If Not TheKey Is Nothing Then
                 ' strSubKeys is left unchanged whenever False is returned.
@@ -127,6 +132,8 @@ Public Class Reg
             End If
         Catch Ex As Exception
             GetAllSubKeys = False
+        Finally
+            If TheKey IsNot Nothing Then TheKey.Close()
         End Try
     End Function
 
