@@ -84,8 +84,9 @@ Public Class Email
             oMessage.IsBodyHtml = False
             oMessage.Priority = MailPriority.Normal
 
-            Dim oSmtpClient As New SmtpClient(msHost, miPort)
-            oSmtpClient.Send(oMessage)
+            Using oSmtpClient As New SmtpClient(msHost, miPort)
+                oSmtpClient.Send(oMessage)
+            End Using
 
         Catch ioException As Exception
             Throw New Exception(ioException.ToString)

@@ -82,8 +82,9 @@ Public Class Email
             oEmail.Body = vsMessage
             oEmail.IsBodyHtml = False
             oEmail.Priority = MailPriority.Normal
-            Dim oSMTP As New SmtpClient(msHost, miPort)
-            oSMTP.Send(oEmail)
+            Using oSMTP As New SmtpClient(msHost, miPort)
+                oSMTP.Send(oEmail)
+            End Using
         Catch oErr As Exception
             ' The new Exception carries the original as text, stack trace included, but loses its
             ' type, so callers can only catch Exception.

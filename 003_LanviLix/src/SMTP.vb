@@ -749,6 +749,7 @@ Public Class SMTP
             ' Attachment(path) on success, on early return and on error.
             oMessage.Dispose()
             oMessage = Nothing
+            oClient.Dispose()
             ' The next message starts clean.
             moMailMsg = New MailMessage
 
