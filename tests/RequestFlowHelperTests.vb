@@ -31,11 +31,26 @@ Public Class RequestFlowHelperTests
 
     <Fact>
     Public Sub DateToInsUpdFormatForEachBrand()
-        OpenRequestFlow()
+        Dim sRoot As String = OpenRequestFlow()
         Dim dDate As New Date(2026, 12, 15, 20, 22, 31)
         Assert.Equal("'12/15/2026 08:22:31 PM'", RF.ID_DateToInsUpdFormat(dDate, DB.DatabaseBrand.SQLSERVER))
         Assert.Equal("to_date('12/15/2026 08:22:31 PM','MM-DD-YYYY HH:MI:SS PM')", RF.ID_DateToInsUpdFormat(dDate, DB.DatabaseBrand.ORACLE))
         Assert.Equal("#12/15/2026 08:22:31 PM#", RF.ID_DateToInsUpdFormat(dDate, DB.DatabaseBrand.ACCESS))
+
+        ' The bias alone turns the local time into UTC, in a zone other than UTC too.
+        Environment.SetEnvironmentVariable("TZ", "America/Los_Angeles")
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Dim sIni As String = Path.Combine(sRoot, "Ixletec.INI")
+            File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("CustomerID=1000", "CustomerID=1000" & vbLf & "SystemTimeZoneBias=480"))
+            Statics.RF = Nothing
+            Statics.IxletecRoot = sRoot
+            Assert.True(RF.AdjustByTimeZone)
+            Assert.Equal(dDate.AddMinutes(RF.SystemTimeZoneBias).ToString("\'MM/dd/yyyy hh:mm:ss tt\'"), RF.ID_DateToInsUpdFormat(dDate, DB.DatabaseBrand.SQLSERVER))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", Nothing)
+            TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact>

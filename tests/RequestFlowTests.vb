@@ -137,7 +137,7 @@ Public Class RequestFlowTests
         ' An insert that the database refuses does not stop the next one.
         Assert.False(RF.ID_AddAuditRecord(New String("T"c, 21), "B", "V", "SYSTEM"))
         Assert.True(RF.ID_AddAuditRecord("T0001", "C", "V", "SYSTEM"))
-        RF.AddAuditRecord(New String("T"c, 21), "B", "V", "SYSTEM")
+        Assert.ThrowsAny(Of Exception)(Sub() RF.AddAuditRecord(New String("T"c, 21), "B", "V", "SYSTEM"))
         RF.AddAuditRecord("T0001", "D", "V", "SYSTEM")
         Assert.Equal("CD", Sql("SELECT GROUP_CONCAT(STAT_LOCATION ORDER BY STAT_LOCATION SEPARATOR '') FROM ID_AUDIT WHERE REQUEST_NUMBER = 'T0001' AND STAT_LOCATION <> 'B'"))
     End Sub

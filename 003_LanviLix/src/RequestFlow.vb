@@ -1166,6 +1166,7 @@ L0:
                 Loop While reader.Read
                 If vlErrorNumber <> 0 Then
                     'No Rows Match!
+                    reader.Close()
                     If mvarDebugMode Then
                         ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, "User ID: " & mvarAppLoginUserID), "L")
                     End If
@@ -1178,9 +1179,10 @@ L0:
                         ID_TerminateApp = False
                     ElseIf Left$(vsLoginStatus, 4) = "ONCE" Then
                         vsLoginStatus = Mid$(vsLoginStatus, 5, 3)
+                        'The row whose status was read: the System record when there was none of its own.
                         com.CommandText = "UPDATE  " & mvarDB.DBPath & "ID_APPLICATION " & _
                                "SET     LOGIN_STATUS = '" & vsLoginStatus & "' " & _
-                               "WHERE   APPLICATION = '" & Replace(mvarApplication, "'", "''") & "' AND " & _
+                               "WHERE   APPLICATION = '" & Replace(If(mvarApplicationID = 0, "System", mvarApplication), "'", "''") & "' AND " & _
                                "    IDENTIFIER " & vsIdentifier
                         vsSQLErrorMessage = "***** SQL error on ID_APPLICATION (Update) *****"
                         vlSQLErrorNumber = 0
@@ -1385,7 +1387,7 @@ L0:
         If ise Then
             Return ""
         Else
-            If dt = "DBTYPE_TIME STAMP" Or dt = "DBTYPE_DATE" Or dt = "DBTYPE_TIME" Or _
+            If dt = "DBTYPE_DBTIMESTAMP" Or dt = "DBTYPE_DATE" Or dt = "DBTYPE_TIME" Or dt = "datetime" Or _
                 dt = "nDTYPE_DATETIME" Or dt = "nDBTYPE_TIME STAMP" Or _
                 dt = "nDBTYPE_DATE" Or dt = "nDBTYPE_TIME" Or _
                 dt = "nDTYPE_DATETIME" Then
@@ -2367,6 +2369,9 @@ L0:
         Catch ex As Exception
             mvarLastErrorMessage = "Error sending the message: " & ex.Message
             ID_WriteLogEntry(vsSource, mvarLastErrorMessage, "L")
+        Finally
+            'The GUID folder of a copied or written attachment goes too, sent or not.
+            If Not String.IsNullOrEmpty(tempPath) Then Directory.Delete(Path.GetDirectoryName(tempPath), True)
         End Try
     End Function
 #End Region
@@ -2418,6 +2423,7 @@ L0:
 
         Dim vbExists As Boolean = CBool(ID2_AssignField(reader, "EVENT_TYPE", False))
         If vbExists = False Then
+            reader.Close()
             vlErrorNumber = 1005
             Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber))
             Exit Function
@@ -2769,8 +2775,7 @@ L0:
                 ' Since calculation on these dates introduces erroneous dates,
                 ' don't adjust for the TimeZone.
             Else
-                vdDateToFormat = DateAdd(DateInterval.Minute, CDbl(SystemTimeZoneBias), _
-                                            ID_GetUTCDateTime(vdDateToFormat))
+                vdDateToFormat = DateAdd(DateInterval.Minute, CDbl(SystemTimeZoneBias), vdDateToFormat)
             End If
         End If
 
@@ -2915,25 +2920,25 @@ L0:
 
             vsRequestNumber = Trim$(vsRequestNumber)
             If Len(vsRequestNumber) = 0 Then
-                ID_WriteLogEntry("Request Number Not Supplied", "", vsSource)
+                ID_WriteLogEntry("Request Number Not Supplied", "", "L")
                 Throw New Exception("Invalid Request Number.")
             End If
             vsRequestNumber = "'" & Replace(vsRequestNumber, "'", "''") & "'"
 
             vsStatusLocation = vsStatusLocation.Trim
             If vsStatusLocation.Length > 1 Then
-                ID_WriteLogEntry("Invalid Status Location Supplied", "", vsSource)
+                ID_WriteLogEntry("Invalid Status Location Supplied", "", "L")
                 Throw New Exception("Invalid Status Location Supplied.")
             End If
 
             vsStatusFunction = vsStatusFunction.Trim
             If vsStatusFunction.Length > 1 Then
-                ID_WriteLogEntry("Invalid Status Function Supplied", "", vsSource)
+                ID_WriteLogEntry("Invalid Status Function Supplied", "", "L")
                 Throw New Exception("Invalid Status Function Supplied.")
             End If
 
             If String.IsNullOrEmpty(vsUserID) Then
-                ID_WriteLogEntry("The currently logged in user was not supplied", "", vsSource)
+                ID_WriteLogEntry("The currently logged in user was not supplied", "", "L")
                 Throw New Exception("The currently logged in user was not supplied.")
             End If
 
@@ -2977,18 +2982,18 @@ L0:
                          vsExceptionCode & ", " & _
                          vsnote & ")")
                 End If
-                ID_WriteLogEntry("insAuditCmd: " & vsValues, "", vsSource)
+                ID_WriteLogEntry("insAuditCmd: " & vsValues, "", "L")
                 Dim reccnt As Long = insAuditCmd.ExecuteNonQuery()
                 If (reccnt = 0) Then
                     Throw New Exception("Unable to Add Audit Record for Request Number - " & vsRequestNumber)
                 End If
 
             Catch ex As Exception
-                ID_WriteLogEntry("Inner: " & ex.Message, "", vsSource)
+                ID_WriteLogEntry("Inner: " & ex.Message, "", "L")
                 Dim errNo As Integer = Err.Number
                 vsSource = vsSource & " - " & SQLErrorMessage
                 SQLErrorMessage = Err.Description
-                ID_WriteLogEntry(SQLErrorMessage & vbCrLf & "Database Statement: " & vsValues, "", vsSource)
+                ID_WriteLogEntry(SQLErrorMessage & vbCrLf & "Database Statement: " & vsValues, "", "L")
                 Err.Raise(errNo, vsSource, SQLErrorMessage & vbCrLf & "Database Statement: " & vsValues)
                 Exit Sub
             Finally
@@ -2999,9 +3004,11 @@ L0:
 
         Catch ex As Exception
             Dim errMsg As String = "Error: " & ex.Message
-            ID_WriteLogEntry("Outer: " & errMsg, "", vsSource)
-            ID_WriteLogEntry(errMsg, "", vsSource)
-            ID_WriteLogEntry(errMsg, vsRequestNumber, vsSource)
+            ID_WriteLogEntry("Outer: " & errMsg, "", "L")
+            ID_WriteLogEntry(errMsg, "", "L")
+            ID_WriteLogEntry(errMsg, vsRequestNumber, "L")
+            'The caller learns that no audit record was written.
+            Throw
         End Try
 
     End Sub
