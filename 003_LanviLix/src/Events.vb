@@ -9,22 +9,25 @@ Public Class Events
 	Implements System.Collections.IEnumerable, System.Collections.IEnumerator
 	
 	Dim mCol As Collection
+	' The one position that MoveNext, Current and Reset share.
+	Dim mEnum As System.Collections.IEnumerator
 	
 	Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
 		GetEnumerator = mCol.GetEnumerator
 	End Function
 	
 	Public Sub Reset() Implements System.Collections.IEnumerator.Reset
-		GetEnumerator().Reset()
+		mEnum = GetEnumerator()
 	End Sub
 	
 	Public Function MoveNext() As Boolean Implements System.Collections.IEnumerator.MoveNext
-		MoveNext = GetEnumerator.MoveNext
+		If mEnum Is Nothing Then Reset()
+		MoveNext = mEnum.MoveNext
 	End Function
 	
 	Public Overloads ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
 		Get
-			Current = GetEnumerator.Current
+			Current = mEnum.Current
 		End Get
 	End Property
 	

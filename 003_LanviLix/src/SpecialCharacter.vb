@@ -16,6 +16,8 @@ Public Class SpecialCharacters
     Implements IEnumerator 'to be able to move through the collection in a "foreach"
 
     Private mCol As New Collection
+    ' The one position that MoveNext, Current and Reset share.
+    Private mEnum As IEnumerator
     Public Function Add(SpecialCharacter As String, Optional sKey As String = "") As SpecialCharacter
         ' create a new object
         Dim objNewMember As New SpecialCharacter
@@ -45,14 +47,15 @@ Public Class SpecialCharacters
         Return mCol.GetEnumerator
     End Function
     Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-        Return GetEnumerator.MoveNext
+        If mEnum Is Nothing Then Reset()
+        Return mEnum.MoveNext
     End Function
     Sub Reset() Implements IEnumerator.Reset
-        GetEnumerator.Reset()
+        mEnum = GetEnumerator()
     End Sub
     ReadOnly Property Current() As Object Implements IEnumerator.Current
         Get
-            Return Me.GetEnumerator.Current
+            Return mEnum.Current
         End Get
     End Property
 #End Region

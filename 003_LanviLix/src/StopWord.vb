@@ -10,22 +10,25 @@ Public Class StopWords
   Implements IEnumerator
 
   Dim mCol As New Collection
+  ' The one position that MoveNext, Current and Reset share.
+  Dim mEnum As IEnumerator
 
   Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
     Return mCol.GetEnumerator
   End Function
   Public ReadOnly Property Current As Object Implements IEnumerator.Current
     Get
-      Return GetEnumerator.Current()
+      Return mEnum.Current()
     End Get
   End Property
 
   Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-    Return GetEnumerator.MoveNext()
+    If mEnum Is Nothing Then Reset()
+    Return mEnum.MoveNext()
   End Function
 
   Public Sub Reset() Implements IEnumerator.Reset
-    GetEnumerator.Reset()
+    mEnum = GetEnumerator()
   End Sub
 
   ''' <summary>
