@@ -2357,10 +2357,6 @@ L0:
                 ID_WriteLogEntry(vsSource & " - Disconnect from Mail Server", "", "L")
             End If
 
-            If Not String.IsNullOrEmpty(tempPath) Then
-                File.Delete(tempPath)
-            End If
-
             smtp = Nothing
             If mvarDebugMode Then
                 ID_WriteLogEntry(vsSource & " - End Notification", "", "L")
