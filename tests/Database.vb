@@ -40,4 +40,14 @@ Public Module Database
         Return sRoot
     End Function
 
+    ''' <summary>
+    ''' Replaces a text of the Ixletec.INI in vsRoot; the next read of Statics.RF builds it anew from that file.
+    ''' </summary>
+    Public Sub ChangeIni(ByVal vsRoot As String, ByVal vsOld As String, ByVal vsNew As String)
+        Dim sIni As String = Path.Combine(vsRoot, "Ixletec.INI")
+        File.WriteAllText(sIni, File.ReadAllText(sIni).Replace(vsOld, vsNew))
+        LanviLix.Statics.RF = Nothing
+        LanviLix.Statics.IxletecRoot = vsRoot
+    End Sub
+
 End Module

@@ -41,10 +41,7 @@ Public Class RequestFlowHelperTests
         Environment.SetEnvironmentVariable("TZ", "America/Los_Angeles")
         TimeZoneInfo.ClearCachedData()
         Try
-            Dim sIni As String = Path.Combine(sRoot, "Ixletec.INI")
-            File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("CustomerID=1000", "CustomerID=1000" & vbLf & "SystemTimeZoneBias=480"))
-            Statics.RF = Nothing
-            Statics.IxletecRoot = sRoot
+            ChangeIni(sRoot, "CustomerID=1000", "CustomerID=1000" & vbLf & "SystemTimeZoneBias=480")
             Assert.True(RF.AdjustByTimeZone)
             Assert.Equal(dDate.AddMinutes(RF.SystemTimeZoneBias).ToString("\'MM/dd/yyyy hh:mm:ss tt\'"), RF.ID_DateToInsUpdFormat(dDate, DB.DatabaseBrand.SQLSERVER))
         Finally

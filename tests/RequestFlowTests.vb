@@ -23,11 +23,7 @@ Public Class RequestFlowTests
         Dim oError As Exception = Assert.ThrowsAny(Of Exception)(Function() Statics.RF)
         Assert.Contains("Error accessing the 'IXLETEC.INI' file", oError.Message)
 
-        Dim sRoot As String = OpenRequestFlow()
-        Dim sIni As String = Path.Combine(sRoot, "Ixletec.INI")
-        File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("CustomerID=1000", ""))
-        Statics.RF = Nothing
-        Statics.IxletecRoot = sRoot
+        ChangeIni(OpenRequestFlow(), "CustomerID=1000", "")
         oError = Assert.ThrowsAny(Of Exception)(Function() Statics.RF)
         Assert.Contains("Mandatory Setting Missing. Contact Support.", oError.Message)
         Assert.Contains("[System Settings] : CustomerID", oError.Message)
