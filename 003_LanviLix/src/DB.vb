@@ -159,7 +159,7 @@ Public Class DB
             Case Providers.OracleClient
                 GetFactoryByProvider = "System.Data.OracleClient"
             Case Providers.MySql
-                GetFactoryByProvider = "CorLab.MySql.MySqlClient"
+                GetFactoryByProvider = "MySql.Data.MySqlClient"
             Case Else
                 GetFactoryByProvider = ""
         End Select
