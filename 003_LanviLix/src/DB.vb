@@ -824,7 +824,6 @@ Public Class DB
     Public Function GetConnectionString() As String
 
         Dim cMaskProc As String = "LanviLix.DB.GetConnectionString"
-        Dim iRtn As Integer
         Dim cfg As String = ""
 
         Select Case miDBBrand
@@ -854,8 +853,7 @@ Public Class DB
 
 
             Case Else
-                iRtn = 1007
-                Err.Raise(-2147220497, cMaskProc, RF.ID_IxletecErrorMessage(1007, "Database Brand: " & miDBBrand.ToString))
+                Err.Raise(vbObjectError + RequestFlow.ERROR_InvalidDatabaseBrand, cMaskProc, RF.ID_IxletecErrorMessage(RequestFlow.ERROR_InvalidDatabaseBrand, "Database Brand: " & miDBBrand.ToString))
 
         End Select
 
@@ -925,9 +923,8 @@ Public Class DB
                 Return System.Text.RegularExpressions.Regex.Replace(name, "@{(.*)}", "$1")
 
             Case Else
-                Dim iRtn As Integer = 1007
                 ' Err.Raise throws, so the Return below is not reached.
-                Err.Raise(-2147220497, cMaskProc, RF.ID_IxletecErrorMessage(1007, "Database Brand: " & miDBBrand.ToString))
+                Err.Raise(vbObjectError + RequestFlow.ERROR_InvalidDatabaseBrand, cMaskProc, RF.ID_IxletecErrorMessage(RequestFlow.ERROR_InvalidDatabaseBrand, "Database Brand: " & miDBBrand.ToString))
 
                 Return ""
 
@@ -946,7 +943,6 @@ Public Class DB
 
         Dim cMaskProc As String = "LanviLix.DB.Prepare"
 
-        Dim iRtn As Integer
         Dim cName As String
 
         ' Run this once per command. On SQLBASE a second pass would find names already reduced to
@@ -972,8 +968,7 @@ Public Class DB
                     cmd.CommandText = cmd.CommandText.Replace(cName, "?")
 
                 Case Else
-                    iRtn = 1007
-                    Err.Raise(-2147220497, cMaskProc, RF.ID_IxletecErrorMessage(1007, "Database Brand: " & miDBBrand.ToString))
+                    Err.Raise(vbObjectError + RequestFlow.ERROR_InvalidDatabaseBrand, cMaskProc, RF.ID_IxletecErrorMessage(RequestFlow.ERROR_InvalidDatabaseBrand, "Database Brand: " & miDBBrand.ToString))
 
             End Select
         Next
