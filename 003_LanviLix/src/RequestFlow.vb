@@ -587,7 +587,7 @@ Public Class RequestFlow
                 mvarRequestNumber = value
             Else
                 'The Request Number is read only while a Queue is being processed.
-                Err.Raise(vbObjectError + 1016, "RequestFlow Class (Let RequestNumber)", ID_IxletecErrorMessage(1016))
+                Err.Raise(vbObjectError + ERROR_RequestNumberReadOnly, "RequestFlow Class (Let RequestNumber)", ID_IxletecErrorMessage(ERROR_RequestNumberReadOnly))
             End If
         End Set
     End Property
@@ -787,7 +787,7 @@ Public Class RequestFlow
         'Make sure the file exists, and it can be accessed.
         Dim fi As New System.IO.FileInfo(vsINIPath)
         If Not fi.Exists Then
-            vlErrorNumber = 1000
+            vlErrorNumber = ERROR_IxletecINIAccessError
             ID_WriteLogEntry(vsSource, "", "L")
             Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, "Looking in directory: " & vsINIPath))
             Exit Sub
@@ -1077,7 +1077,7 @@ L0:
                 vsLoginStatus = reader.GetString(reader.GetOrdinal("LOGIN_STATUS"))
             Else
                 reader.Close()
-                vlErrorNumber = 1011
+                vlErrorNumber = ERROR_ApplicationNotConfigured
                 If mvarDebugMode Then
                     ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, vbNewLine & _
                          "Database Statement: " & com.CommandText), "L")
@@ -1115,7 +1115,7 @@ L0:
         Else
             'Check the User UserID and Password.
             If mvarAppLoginUserID = "" Then
-                vlErrorNumber = 1012
+                vlErrorNumber = ERROR_ApplicationInvalidUserID
                 If mvarDebugMode Then
                     ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, "User ID: The User ID is missing."), "L")
                 End If
@@ -1145,7 +1145,7 @@ L0:
             If reader.Read = False Then
                 'No Rows found!
                 reader.Close()
-                vlErrorNumber = 1012
+                vlErrorNumber = ERROR_ApplicationInvalidUserID
                 If mvarDebugMode Then
                     ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, "User ID: " & mvarAppLoginUserID), "L")
                 End If
@@ -1156,7 +1156,7 @@ L0:
                 End If
             Else
                 'Rows found! Read the rows looking for the correct combination
-                vlErrorNumber = 1012
+                vlErrorNumber = ERROR_ApplicationInvalidUserID
                 Do
                     If mvarAppLoginUserID = ID2_AssignField(reader, "ACCESS_USER", False) And _
                      mvarAppLoginPassword = ID2_AssignField(reader, "ACCESS_PASS", False) Then
@@ -1278,46 +1278,46 @@ L0:
                                           Optional ByRef vsAdditionalInfo As String = "") As String
         Dim vsMessage As String
         Select Case vlErrorNumber
-            Case 1000
+            Case ERROR_IxletecINIAccessError
                 vsMessage = "Error accessing the 'IXLETEC.INI' file in '" & _
                             System.Windows.Forms.Application.StartupPath & "'."
-            Case 1001
+            Case ERROR_MandatorySettingMissing
                 vsMessage = "Mandatory Setting Missing. Contact Support."
-            Case 1002
+            Case ERROR_RequestFlowNotConfigured
                 vsMessage = "Ixletec RequestFlow is NOT Configured. Contact Support."
-            Case 1003
+            Case ERROR_RequestFlowViewNotConfigured
                 vsMessage = "Ixletec RequestFlow view is NOT Configured. Contact Support."
-            Case 1004
+            Case ERROR_RequestFlowFieldMissing
                 'This should never happen to a user.
                 vsMessage = "Field is missing from the view IDV_RequestFlow."
-            Case 1005
+            Case ERROR_RequestFlowNotActive
                 vsMessage = "Ixletec RequestFlow is NOT Active. Application Terminated."
-            Case 1006
+            Case ERROR_RequestFlowInvalidRequest
                 'This should never happen to a user.
                 vsMessage = "Request Number is missing or not valid in the Current RequestFlow. Contact Support."
-            Case 1007
+            Case ERROR_InvalidDatabaseBrand
                 vsMessage = "Invalid Database Brand specified in Ixletec.ini. Contact Support."
-            Case 1008
+            Case ERROR_ODBCConnectError
                 'ODBC only.
                 vsMessage = "ODBC access error occured while trying to connect. Contact Support."
-            Case 1009
+            Case ERROR_TransactionFailed
                 vsMessage = "Transaction Failed."
-            Case 1010
+            Case ERROR_MandatoryParameterMissing
                 vsMessage = "Mandatory Parameter Missing."
-            Case 1011
+            Case ERROR_ApplicationNotConfigured
                 vsMessage = "This Application is NOT Configured in ID_Application. Contact Support."
-            Case 1012
+            Case ERROR_ApplicationInvalidUserID
                 vsMessage = "Invalid Application UserID or Password."
-            Case 1013
+            Case ERROR_UCalcParsingError
                 vsMessage = "UCalc parsing error. Contact Support."
-            Case 1014
+            Case ERROR_RequestIncomplete
                 'Unusual occurence and most likely an internal technical error.
                 vsMessage = "A portion of the request is missing. Contact Support."
-            Case 1015
+            Case ERROR_InvalidProperty
                 vsMessage = "Invalid use of property."
-            Case 1016
+            Case ERROR_RequestNumberReadOnly
                 vsMessage = "The Request Number is Read only while processing an active Queue."
-            Case 1017
+            Case ERROR_ProductActivationFailed
                 vsMessage = "The Activation Key is invalid or has expired."
             Case Else
                 vsMessage = "Unknown Error"
@@ -1564,7 +1564,7 @@ L0:
 
         If Not reader.Read Then
             reader.Close()
-            vlErrorNumber = 1002
+            vlErrorNumber = ERROR_RequestFlowNotConfigured
             If mvarDebugMode Then
                 ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, vsStatement), "L")
             End If
@@ -1646,7 +1646,7 @@ L0:
 
             If Not reader.Read Then
                 reader.Close()
-                vlErrorNumber = 1003
+                vlErrorNumber = ERROR_RequestFlowViewNotConfigured
                 If mvarDebugMode Then
                     ID_WriteLogEntry(vsSource, ID_IxletecErrorMessage(vlErrorNumber, vsStatement), "L")
                 End If
@@ -1772,7 +1772,7 @@ L0:
         'Make sure the file exists, and it can be accessed.
         Dim fi As New System.IO.FileInfo(vsINIPath)
         If Not fi.Exists Then
-            vlErrorNumber = 1000
+            vlErrorNumber = ERROR_IxletecINIAccessError
             Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, "Looking in directory: " & vsINIPath))
             Exit Sub
         End If
@@ -1936,7 +1936,7 @@ L0:
 
 
         If vsError <> "" Then
-            vlErrorNumber = 1001
+            vlErrorNumber = ERROR_MandatorySettingMissing
             Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, vsError))
             Exit Sub
         Else
@@ -1959,7 +1959,7 @@ L0:
                     vsSource = vsSource & " - " & vsError
                     vsError = Err.Description
                 End If
-                vlErrorNumber = 1008
+                vlErrorNumber = ERROR_ODBCConnectError
                 Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, "Connection String: " & mvarDatabaseConnection.ConnectionString))
                 Exit Sub
             End Try
@@ -1975,7 +1975,7 @@ L0:
                     vsError = Err.Description
                 End If
                 If vsError <> "" Then
-                    vlErrorNumber = 1001
+                    vlErrorNumber = ERROR_MandatorySettingMissing
                     Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber, vsError))
                     Exit Sub
                 Else
@@ -2420,7 +2420,7 @@ L0:
         Dim vbExists As Boolean = CBool(ID2_AssignField(reader, "EVENT_TYPE", False))
         If vbExists = False Then
             reader.Close()
-            vlErrorNumber = 1005
+            vlErrorNumber = ERROR_RequestFlowNotActive
             Err.Raise(vbObjectError + vlErrorNumber, vsSource, ID_IxletecErrorMessage(vlErrorNumber))
             Exit Function
         End If
