@@ -776,11 +776,9 @@ Public Class RequestFlow
         Dim vlErrorNumber As Integer
         Dim vsINIPath As String
         Dim vsReturn As String
-        Dim vsError As String
         Dim vsSource As String
         Dim aes As New AES
 
-        vsError = ""
         vsSource = "ID_LoadApplicationSettings"
         vsINIPath = CompleteIxletecIniPath
 
@@ -986,7 +984,6 @@ L0:
         Dim vsIdentifier As String
         Dim vsSQLErrorMessage As String
         Dim vsNTErrorMessage As String
-        Dim vlSQLErrorNumber As Short
         Dim vsSource As String
 
         vlErrorNumber = 0
@@ -1058,7 +1055,6 @@ L0:
                     "WHERE   APPLICATION = 'System' AND " & _
                          "    IDENTIFIER " & vsIdentifier
             vsSQLErrorMessage = "***** SQL error on ID_APPLICATION (Select for System Setting) *****"
-            vlSQLErrorNumber = 0
             Try
                 reader = com.ExecuteReader()
             Catch ex As Exception
@@ -1127,7 +1123,6 @@ L0:
                          "WHERE    ACCESS_USER = '" & Replace(mvarAppLoginUserID, "'", "''") & "' AND " & _
                          "     ACCESS_PASS = '" & Replace(mvarAppLoginPassword, "'", "''") & "' "
             vsSQLErrorMessage = "***** SQL error on ID_ACCESS_USER (Select) *****"
-            vlSQLErrorNumber = 0
             Try
                 reader = com.ExecuteReader()
             Catch ex As Exception
@@ -1185,7 +1180,6 @@ L0:
                                "WHERE   APPLICATION = '" & Replace(If(mvarApplicationID = 0, "System", mvarApplication), "'", "''") & "' AND " & _
                                "    IDENTIFIER " & vsIdentifier
                         vsSQLErrorMessage = "***** SQL error on ID_APPLICATION (Update) *****"
-                        vlSQLErrorNumber = 0
                         com.ExecuteNonQuery()
                         ID_TerminateApp = True
                     Else
@@ -1496,7 +1490,6 @@ L0:
         Dim reader As System.Data.Common.DbDataReader
         Dim vsActivationKey As String
         Dim vsSerialNumber As String = ""
-        Dim vlSQLErrorNumber As Short
         Dim vsSQLErrorMessage As String = ""
         Dim vsStatement As String
         Dim vlErrorNumber As Integer = 0
@@ -1539,7 +1532,6 @@ L0:
             .CommandText = "SELECT * FROM " & mvarDB.DBPath & "ID_EVENT ORDER BY EVENT_ID"
             .Connection = DatabaseConnection
         End With
-        vlSQLErrorNumber = 0
         vsSQLErrorMessage = "***** SQL error on ID_EVENT (Select) *****"
         vsStatement = vbNewLine & "Database Statement: " & com.CommandText
         Try
@@ -1620,7 +1612,6 @@ L0:
             With com
                 .CommandText = "SELECT COLUMN_NAME FROM " & mvarDB.DBPath & "IDV_REQUESTFLOW_FIELDS "
             End With
-            vlSQLErrorNumber = 0
             vsSQLErrorMessage = "***** SQL error on IDV_REQUESTFLOW_FIELDS (Select) *****"
             vsStatement = vbNewLine & "Database Statement: " & com.CommandText
             Try
@@ -2220,8 +2211,8 @@ L0:
                                                              "NotifyEmailUid", vsINIPath)
             vsNotifyEmailPwd = ID_PrivateProfileGetString(vsSection, _
                                                           "NotifyemailPwd", vsINIPath)
-            vbUseSSL = CBool(IIf(ID_PrivateProfileGetString(vsSection, _
-                            "UseSSL", vsINIPath).ToUpper = "Y", True, False))
+            vbUseSSL = (ID_PrivateProfileGetString(vsSection, _
+                            "UseSSL", vsINIPath).ToUpper = "Y")
 
 
             '---------------------------------------------------------------------------
@@ -2376,7 +2367,6 @@ L0:
     Public Function ID_SearchQueue(Optional ByVal trans As System.Data.Common.DbTransaction = Nothing) As Integer
 
         Dim vlErrorNumber As Integer
-        Dim vlSQLErrorNumber As Short
         Dim vsSQLErrorMessage As String
         Dim vsSource As String
 
@@ -2447,7 +2437,6 @@ L0:
         End With
 
         vsSQLErrorMessage = "***** SQL error on IDV_REQUESTFLOW (Select) *****"
-        vlSQLErrorNumber = 0
         Try
             reader = com.ExecuteReader()
         Catch ex As Exception
