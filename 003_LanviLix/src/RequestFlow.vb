@@ -907,7 +907,7 @@ Public Class RequestFlow
         Dim sb As StringBuilder
         Dim bufferSize As Integer
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         vsSource = "ID_PrivateProfileGetString"
         ID_PrivateProfileGetString = ""
 
@@ -920,7 +920,7 @@ Public Class RequestFlow
         bufferSize = API_GetPrivateProfileStringByKeyName(vsSection, vsSetting, "", sb, viKeyLength - 1, vsFileName)
         Return Trim$(sb.ToString())
 
-L0:
+ErrorHandler:
         ID_WriteLogEntry(vsSource, "Error: " & CStr(Err.Number) & " - " & Err.Description, "L")
         Exit Function
 
@@ -932,7 +932,7 @@ L0:
     Public Function ID_PrivateProfileGetSection(ByVal vsFileName As String, _
                                           ByVal vsSection As String) As NameValueCollection
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vsSource As String
         Dim lpReturnedString As IntPtr
         Dim numChars As Integer
@@ -967,7 +967,7 @@ L0:
         Marshal.FreeHGlobal(lpReturnedString)
         Return myNVC
 
-L0:
+ErrorHandler:
         ID_WriteLogEntry(vsSource, "Error: " & CStr(Err.Number) & " - " & Err.Description, "L")
         Exit Function
 
@@ -1338,9 +1338,9 @@ L0:
         returnField = 0
 
         Try
-            Dim ptr As Integer = reader.GetOrdinal(fieldname)
-            Dim myType As String = reader.GetDataTypeName(ptr)
-            If reader.IsDBNull(ptr) = True Then
+            Dim idx As Integer = reader.GetOrdinal(fieldname)
+            Dim myType As String = reader.GetDataTypeName(idx)
+            If reader.IsDBNull(idx) = True Then
                 If myType = "DBTYPE_VARCHAR" Or myType = "DBTYPE_CHAR" Or myType = "DBTYPE_LONGVARCHAR" _
                     Or myType = "varchar" Or myType = "char" Then
                     returnField = ""
@@ -1351,16 +1351,16 @@ L0:
             Else
                 If myType = "DBTYPE_VARCHAR" Or myType = "DBTYPE_CHAR" Or myType = "DBTYPE_LONGVARCHAR" _
                     Or myType = "varchar" Or myType = "char" Then
-                    returnString = CStr(reader.GetValue(ptr))
+                    returnString = CStr(reader.GetValue(idx))
                     returnString = returnString.Trim()
                     returnField = returnString
 
                 Else
-                    returnField = reader.GetValue(ptr)
+                    returnField = reader.GetValue(idx)
                 End If
                 If vbReturnAsField = True And (myType = "DBTYPE_DBTIMESTAMP" Or myType = "DBTYPE_DATE" Or _
                      myType = "DBTYPE_TIME" Or myType = "DTYPE_DATETIME" Or myType = "datetime") Then
-                    returnField = CDate(reader.GetValue(ptr)).ToString("yyyyMMddHHmmss")
+                    returnField = CDate(reader.GetValue(idx)).ToString("yyyyMMddHHmmss")
                 End If
             End If
         Catch ex As Exception
@@ -1741,7 +1741,7 @@ L0:
         Dim vsSqlDuplicateErrorNo As String
         Dim vlDBBrand As Integer
         Dim vlErrorNumber As Integer = 0
-        Dim vlCustomerID As String
+        Dim vsCustomerID As String
         Dim vsClientFileActive As String
         Dim vsAutoGenerateClient As String
         Dim vsClientEqualsSupplier As String
@@ -1881,14 +1881,14 @@ L0:
         mvarSqlUserPassword = aes.CheckAndDecryptPassword(vsSqlUserPassword, mvarSerialNumber)
         mvarDB.DBUserPass = mvarSqlUserPassword
 
-        vlCustomerID = ID_PrivateProfileGetString("System Settings", "CustomerID", vsINIPath)
-        If IsNumeric(vlCustomerID) = False Then
+        vsCustomerID = ID_PrivateProfileGetString("System Settings", "CustomerID", vsINIPath)
+        If IsNumeric(vsCustomerID) = False Then
             vsError = "The Setting [System Settings] : CustomerID in file " & vsINIPath & " is not valid."
         End If
-        If vlCustomerID = "" And vsError = "" Then
+        If vsCustomerID = "" And vsError = "" Then
             vsError = "Unable to find Setting [System Settings] : CustomerID in file " & vsINIPath
         End If
-        mvarCustomerID = CShort(Val(vlCustomerID))
+        mvarCustomerID = CShort(Val(vsCustomerID))
         vsClientFileActive = ID_PrivateProfileGetString("System Settings", "ClientFileActive", vsINIPath)
         mvarClientFileActive = True
         If vsClientFileActive = "N" Then
@@ -2012,7 +2012,7 @@ L0:
         'INPUTS - String to Decode
         'OUTPUTS - Decoded string.
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vlTextVariable() As Integer
         Dim vlLength As Integer
         Dim i As Integer, j As Integer, k As Integer, l As Integer
@@ -2064,7 +2064,7 @@ L0:
 
         Exit Function
 
-L0:
+ErrorHandler:
         ID_WriteLogEntry(vsSource, "Error: " & CStr(Err.Number) & " - " & Err.Description, "L")
         Exit Function
 
@@ -2077,7 +2077,7 @@ L0:
         'INPUTS - String to Encode
         'OUTPUTS - Encoded string.
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vlTextVariable() As Integer
         Dim vlLength As Integer
         Dim i As Integer, j As Integer, k As Integer, l As Integer
@@ -2129,7 +2129,7 @@ L0:
 
         Exit Function
 
-L0:
+ErrorHandler:
         ID_WriteLogEntry(vsSource, "Error: " & CStr(Err.Number) & " - " & Err.Description, "L")
         Exit Function
 
@@ -2158,8 +2158,8 @@ L0:
         Dim vsNotifyEmailUid As String
         Dim vsNotifyEmailPwd As String
         Dim vbUseSSL As Boolean = False
-        Dim tempGuidPath As String
-        Dim uniqueFileName As String
+        Dim tempGuid As String
+        Dim tempGuidFolder As String
         Dim tempPath As String = ""
         Dim attachmentFile As String = ""
         Dim smtp As New SMTP
@@ -2260,10 +2260,10 @@ L0:
             If vsAttachmentFile <> "" Then
                 If vsAttachmentFileName <> "" Then
                     'copy temporary file to temp folder -  create guid folder if it does not exist
-                    tempGuidPath = Guid.NewGuid.ToString()
-                    uniqueFileName = Path.Combine(mvarTempDirectory, tempGuidPath)
-                    Directory.CreateDirectory(uniqueFileName)
-                    tempPath = Path.Combine(uniqueFileName, vsAttachmentFileName)
+                    tempGuid = Guid.NewGuid.ToString()
+                    tempGuidFolder = Path.Combine(mvarTempDirectory, tempGuid)
+                    Directory.CreateDirectory(tempGuidFolder)
+                    tempPath = Path.Combine(tempGuidFolder, vsAttachmentFileName)
 
                     File.Copy(vsAttachmentFile, tempPath, True)
                     attachmentFile = tempPath
@@ -2273,16 +2273,16 @@ L0:
             Else
                 If Not String.IsNullOrEmpty(vsAttachmentString) Then
                     'create guid folder if it does not exist
-                    tempGuidPath = Guid.NewGuid.ToString()
+                    tempGuid = Guid.NewGuid.ToString()
 
-                    uniqueFileName = Path.Combine(mvarTempDirectory, tempGuidPath)
-                    Directory.CreateDirectory(uniqueFileName)
+                    tempGuidFolder = Path.Combine(mvarTempDirectory, tempGuid)
+                    Directory.CreateDirectory(tempGuidFolder)
 
                     'create temporary file to temp folder
                     If Not String.IsNullOrEmpty(vsAttachmentFileName) Then
-                        tempPath = Path.Combine(uniqueFileName, vsAttachmentFileName)
+                        tempPath = Path.Combine(tempGuidFolder, vsAttachmentFileName)
                     Else
-                        tempPath = Path.Combine(uniqueFileName, "Document")
+                        tempPath = Path.Combine(tempGuidFolder, "Document")
                     End If
                     File.WriteAllText(tempPath, vsAttachmentString)
                     attachmentFile = tempPath
@@ -2695,7 +2695,7 @@ L0:
     Public Function ID_RemoveProblemCharacters(ByVal vsRecord As String, _
                                                 Optional ByRef vbRemoveQuotes As Boolean = False, _
                                                 Optional ByRef vbPack As Boolean = False) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vsSource As String
         vsSource = "ID_RemoveProblemCharacters"
         Dim vsErrString As String
@@ -2724,7 +2724,7 @@ L0:
 
         Exit Function
 
-L0:
+ErrorHandler:
         vsErrString = "Error: " & CStr(Err.Number) & " - " & Err.Description
         ID_WriteLogEntry(vsSource, "", "L")
         ID_WriteLogEntry(vsErrString, mvarRequestNumber, "S")
@@ -2737,7 +2737,7 @@ L0:
 
 #Region "ID_DateToInsUpdFormat"
     Public Function ID_DateToInsUpdFormat(ByVal vdDateToFormat As Date, ByVal viDatabaseBrand As DB.DatabaseBrand) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vsSource As String
         Dim vsTimeEntry As String
         Dim vsError As String
@@ -2774,7 +2774,7 @@ L0:
 
         Exit Function
 
-L0:
+ErrorHandler:
         vsError = "Error: " & CStr(Err.Number) & " - " & Err.Description
         ID_WriteLogEntry(vsSource, "", "L")
         ID_WriteLogEntry(vsError, mvarRequestNumber, "S")
