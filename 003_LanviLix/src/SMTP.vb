@@ -65,9 +65,6 @@ Public Class SMTP
             End Get
             Set(ByVal Value As MEDIA_TYPE)
                 msMediaType = Value
-
-                Dim Media As String = ""
-                Media = "image/tiff"
             End Set
         End Property
 
@@ -437,9 +434,6 @@ Public Class SMTP
             End Get
             Set(ByVal Value As MEDIA_TYPE)
                 msMediaType = Value
-
-                Dim Media As String = ""
-                Media = "image/tiff"
             End Set
         End Property
 
@@ -465,10 +459,6 @@ Public Class SMTP
     Private msUserPassword As String = ""
     Private msSubject As String = ""
     Private msBody As String = ""
-
-    Private moAttachement As Attachment
-
-
 
     Private msReplyTo As String = ""
     Private moMailMsg As New MailMessage
@@ -619,9 +609,7 @@ Public Class SMTP
     Public Function TestServerConnection(ByVal vsServerIP As String, Optional ByVal viServerPort As Integer = 25) As Boolean
         Try
 
-            Dim vsServerIp1 As String = vsServerIP
-            Dim vsServerPort1 As Integer = viServerPort
-            Dim tcpClientA As New System.Net.Sockets.TcpClient(vsServerIp1, vsServerPort1)
+            Dim tcpClientA As New System.Net.Sockets.TcpClient(vsServerIP, viServerPort)
             tcpClientA.Close()
             Return True
         Catch ex As Exception
