@@ -88,8 +88,8 @@ Public Class Email
                 oSmtpClient.Send(oMessage)
             End Using
 
-        Catch ioException As Exception
-            Throw New Exception(ioException.ToString)
+        Catch ex As Exception
+            Throw New Exception(ex.ToString)
         End Try
 
     End Sub

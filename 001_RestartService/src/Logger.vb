@@ -79,9 +79,9 @@ Friend Class Logger
                 End If
             End If
 
-        Catch ioException As Win32Exception
+        Catch ex As Win32Exception
             ' Check for the exception caused by a full Event Viewer log
-            If ioException.NativeErrorCode = 1502 Then
+            If ex.NativeErrorCode = 1502 Then
                 ' If full event log, write logs in the .debug file instead of the Application log (EventLog).
                 If Not (mbStopEventLog) Then
                     ' Stop the event logger
@@ -99,18 +99,18 @@ Friend Class Logger
                 If voMail.SendMail Then
                     Dim lsMessage As String = "An error has occured. Please see the log file or/and contact support for more details: " & vbNewLine
                     lsMessage &= vbNewLine
-                    lsMessage &= "Eroor Message: " + ioException.Message + ". Error Number: " & ioException.NativeErrorCode
+                    lsMessage &= "Eroor Message: " + ex.Message + ". Error Number: " & ex.NativeErrorCode
                     voMail.SendEmail(lsMessage)
                 End If
             End If
 
-        Catch ioException As Exception
+        Catch ex As Exception
             ' An exception from SendEmail here leaves Write, since nothing handles errors inside
             ' the catch blocks.
             If voMail.SendMail Then
                 Dim lsMessage As String = "An error has occured. Please see the log file or/and contact support for more details: " & vbNewLine
                 lsMessage &= vbNewLine
-                lsMessage &= ioException.ToString
+                lsMessage &= ex.ToString
                 voMail.SendEmail(lsMessage)
             End If
         End Try
@@ -125,8 +125,8 @@ Friend Class Logger
             'Write a line of text
             voTextWriter.WriteLine("{0} {1}{2}", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss tt"), "*", vsMessage)
             voTextWriter.Flush()
-        Catch ioException As Exception
-            Throw New Exception(ioException.ToString)
+        Catch ex As Exception
+            Throw New Exception(ex.ToString)
         End Try
 
     End Sub
