@@ -259,21 +259,21 @@ Public Class DB
     Public Function ExecuteNonQuery(ByVal cmdType As CommandType, _
                           ByVal cmdText As String, ByVal cmdParms As Data.Common.DbParameter()) As Integer
         Dim cmd As Data.Common.DbCommand
-        Dim mvarConnection As Data.Common.DbConnection
+        Dim conn As Data.Common.DbConnection
         Dim trans As Data.Common.DbTransaction = Nothing
 
         'Returns the current database connection
-        mvarConnection = Connection
+        conn = Connection
         ' Connection is created once, from the provider of the brand set at that time.
-        cmd = mvarConnection.CreateCommand
+        cmd = conn.CreateCommand
         ' The connection string is assigned on every call while the connection is closed.
         ' SqlClient rejects a change to it on an open connection, which is why Finally closes it
         ' each time.
         Try
             'We use a stored connection string against the database.
 
-            mvarConnection.ConnectionString = Me.GetConnectionString
-            cmd.Connection = mvarConnection
+            conn.ConnectionString = Me.GetConnectionString
+            cmd.Connection = conn
             cmd.CommandText = cmdText
             cmd.Parameters.Clear()
 
@@ -289,10 +289,10 @@ Public Class DB
 
             ' Each call opens, runs in its own transaction and commits before returning, so two
             ' calls are never atomic together.
-            mvarConnection.Open()
+            conn.Open()
 
             'Begin a transaction
-            trans = mvarConnection.BeginTransaction
+            trans = conn.BeginTransaction
 
             'Set the command's current transaction
             cmd.Transaction = trans
@@ -322,7 +322,7 @@ Public Class DB
         Finally
             ' Closing on every path leaves the cached connection closed, as the next call's
             ' ConnectionString assignment expects.
-            mvarConnection.Close()
+            conn.Close()
             cmd = Nothing
             cmdParms = Nothing
         End Try
@@ -335,23 +335,23 @@ Public Class DB
     ''' </summary>
     Public Function TestConnection() As Boolean
 
-        Dim mvarConnection As Data.Common.DbConnection
+        Dim conn As Data.Common.DbConnection
 
         'Returns the current database connection
-        mvarConnection = Connection
+        conn = Connection
 
         Try
             'We use a stored connection string against the database.
-            mvarConnection.ConnectionString = Me.GetConnectionString
+            conn.ConnectionString = Me.GetConnectionString
 
             'Open the connection to verify it.
-            mvarConnection.Open()
+            conn.Open()
 
             Return True
         Catch ex As Exception
             Throw New Exception("Error connecting to the Database: " & ex.ToString)
         Finally
-            mvarConnection.Close()
+            conn.Close()
         End Try
     End Function
 
@@ -372,21 +372,21 @@ Public Class DB
 
         Dim factory As Data.Common.DbProviderFactory
         Dim cmd As Data.Common.DbCommand
-        Dim mvarConnection As Data.Common.DbConnection
+        Dim conn As Data.Common.DbConnection
         Dim trans As Data.Common.DbTransaction = Nothing
 
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
         'Returns the current database connection
-        mvarConnection = Connection
-        cmd = mvarConnection.CreateCommand
+        conn = Connection
+        cmd = conn.CreateCommand
 
         Try
             'Set the connection staring
-            mvarConnection.ConnectionString = Me.GetConnectionString
+            conn.ConnectionString = Me.GetConnectionString
 
             'Set the connection object
-            cmd.Connection = mvarConnection
+            cmd.Connection = conn
 
             'Clear any parameters
             cmd.CommandText = cmdText
@@ -401,9 +401,9 @@ Public Class DB
                 Next
             End If
 
-            mvarConnection.Open()
+            conn.Open()
             'Begin a transaction
-            trans = mvarConnection.BeginTransaction()
+            trans = conn.BeginTransaction()
 
             'Set the command's current transaction
             cmd.Transaction = trans
@@ -425,7 +425,7 @@ Public Class DB
             If trans IsNot Nothing Then trans.Rollback()
             Throw New Exception("ExecuteNonQuery Function", ex)
         Finally
-            mvarConnection.Close()
+            conn.Close()
             cmd = Nothing
             cmdParms = Nothing
         End Try
@@ -447,23 +447,23 @@ Public Class DB
         Dim da As Data.Common.DbDataAdapter
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
-        Dim mvarConnection As Data.Common.DbConnection
+        Dim conn As Data.Common.DbConnection
         Dim cmd As Data.Common.DbCommand
 
         'Returns the current database connection
-        mvarConnection = Connection
+        conn = Connection
 
         Try
 
             'Set the connection staring
-            mvarConnection.ConnectionString = Me.GetConnectionString
+            conn.ConnectionString = Me.GetConnectionString
 
             'Create and prepare a command
-            cmd = mvarConnection.CreateCommand
+            cmd = conn.CreateCommand
 
             ' PrepareCommand opens the connection and Fill leaves an open connection open, so the
             ' Close in Finally is what releases it. Reads here use no transaction.
-            PrepareCommand(cmd, mvarConnection, cmdType, cmdText, cmdParms)
+            PrepareCommand(cmd, conn, cmdType, cmdText, cmdParms)
 
             'Prepare the Adapter
             da = factory.CreateDataAdapter
@@ -485,7 +485,7 @@ Public Class DB
 
             'Data Adapter doesn't need to be closed, only disposed.
             'Dispose handled automatically by GC
-            mvarConnection.Close()
+            conn.Close()
             cmd = Nothing
             da = Nothing
 
@@ -506,25 +506,25 @@ Public Class DB
                        ByVal cmdText As String, ByVal cmdParms As Data.Common.DbParameter()) As DataSet
 
         Dim factory As Data.Common.DbProviderFactory
-        Dim mvarConnection As Data.Common.DbConnection
+        Dim conn As Data.Common.DbConnection
         Dim da As Data.Common.DbDataAdapter
         Dim cmd As Data.Common.DbCommand
 
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
         'Creates a new database connection
-        mvarConnection = factory.CreateConnection
+        conn = factory.CreateConnection
         da = factory.CreateDataAdapter
-        cmd = mvarConnection.CreateCommand
+        cmd = conn.CreateCommand
         Try
 
             'Set the connection string
-            mvarConnection.ConnectionString = Me.GetConnectionString
+            conn.ConnectionString = Me.GetConnectionString
 
             'Create and prepare a command
-            cmd = mvarConnection.CreateCommand
+            cmd = conn.CreateCommand
 
-            PrepareCommand(cmd, mvarConnection, cmdType, cmdText, cmdParms)
+            PrepareCommand(cmd, conn, cmdType, cmdText, cmdParms)
 
             'Prepare the Adapter
             da = factory.CreateDataAdapter
@@ -548,7 +548,7 @@ Public Class DB
 
             'Data Adapter doesn't need to be closed, only disposed.
             'Dispose handled automatically by GC
-            mvarConnection.Close()
+            conn.Close()
             cmd = Nothing
             da = Nothing
 
@@ -582,17 +582,17 @@ Public Class DB
         ' Each reader gets its own connection, opened by PrepareCommand. ExecuteReader runs with
         ' CommandBehavior.CloseConnection, so closing the returned reader closes this connection;
         ' on an error it is closed here.
-        Dim mvarConnection As Data.Common.DbConnection = factory.CreateConnection()
+        Dim conn As Data.Common.DbConnection = factory.CreateConnection()
 
         'Set the connection string
-        mvarConnection.ConnectionString = Me.GetConnectionString
+        conn.ConnectionString = Me.GetConnectionString
 
         Dim da As Data.Common.DbDataAdapter = factory.CreateDataAdapter
-        Dim cmd As Data.Common.DbCommand = mvarConnection.CreateCommand
+        Dim cmd As Data.Common.DbCommand = conn.CreateCommand
 
         Try
             'Prepare the command
-            PrepareCommand(cmd, mvarConnection, cmdType, cmdText, cmdParms)
+            PrepareCommand(cmd, conn, cmdType, cmdText, cmdParms)
 
             'Execute the reader
             Dim dbRdr As Data.Common.DbDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -610,10 +610,10 @@ Public Class DB
             Return dbRdr
 
         Catch ex As Data.Common.DbException
-            mvarConnection.Close()
+            conn.Close()
             Throw New Exception("SQL Exception ", ex)
         Catch ex As Exception
-            mvarConnection.Close()
+            conn.Close()
             Throw New Exception("ExecuteReader", ex)
         Finally
 
@@ -642,16 +642,16 @@ Public Class DB
         Dim factory As Data.Common.DbProviderFactory
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
-        Dim mvarConnection As Data.Common.DbConnection = factory.CreateConnection
-        mvarConnection.ConnectionString = Me.GetConnectionString
+        Dim conn As Data.Common.DbConnection = factory.CreateConnection
+        conn.ConnectionString = Me.GetConnectionString
 
-        Dim cmd As Data.Common.DbCommand = mvarConnection.CreateCommand
+        Dim cmd As Data.Common.DbCommand = conn.CreateCommand
         Dim da As Data.Common.DbDataAdapter = factory.CreateDataAdapter
         Dim dr As DataRow = Nothing
         Dim dt As New DataTable
         Try
             'Prepare the command
-            PrepareCommand(cmd, mvarConnection, cmdType, cmdText, cmdParms)
+            PrepareCommand(cmd, conn, cmdType, cmdText, cmdParms)
 
             da.SelectCommand = cmd
 
@@ -675,7 +675,7 @@ Public Class DB
         Catch ex As Exception
             Throw New Exception("ExecuteRow", ex)
         Finally
-            mvarConnection.Close()
+            conn.Close()
             dt = Nothing
             cmd = Nothing
             da = Nothing
@@ -694,10 +694,10 @@ Public Class DB
         Dim factory As Data.Common.DbProviderFactory
         factory = Data.Common.DbProviderFactories.GetFactory(GetFactoryByProvider(moFactory))
 
-        Dim mvarConnection As Data.Common.DbConnection = factory.CreateConnection
-        mvarConnection.ConnectionString = Me.GetConnectionString
+        Dim conn As Data.Common.DbConnection = factory.CreateConnection
+        conn.ConnectionString = Me.GetConnectionString
 
-        Dim cmd As Data.Common.DbCommand = mvarConnection.CreateCommand
+        Dim cmd As Data.Common.DbCommand = conn.CreateCommand
         Dim da As Data.Common.DbDataAdapter = factory.CreateDataAdapter
 
         ' The builder derives INSERT, UPDATE and DELETE from cmdText. That query must select from
@@ -710,16 +710,16 @@ Public Class DB
         ' schema query and every row written share one transaction.
         Try
             'Open the Connection
-            If mvarConnection.State <> ConnectionState.Open Then mvarConnection.Open()
+            If conn.State <> ConnectionState.Open Then conn.Open()
 
             'Begin an Transaction
-            trans = mvarConnection.BeginTransaction()
+            trans = conn.BeginTransaction()
 
             ' The select command carries the transaction because the builder executes it to read
             ' the schema. SqlClient rejects a command that lacks the pending transaction of its
             ' connection.
             cmd.Transaction = trans
-            cmd.Connection = mvarConnection
+            cmd.Connection = conn
             cmd.CommandText = cmdText
             cmd.CommandType = CommandType.Text
             'Set the DataAdapter SELECT Command Text
@@ -766,7 +766,7 @@ Public Class DB
         Finally
 
             'Make sure to close the Connection
-            If mvarConnection.State = ConnectionState.Open Then mvarConnection.Close()
+            If conn.State = ConnectionState.Open Then conn.Close()
             cmd = Nothing
             da = Nothing
             daCB = Nothing
