@@ -7,7 +7,7 @@ Public Class restart
     Private moLog As Logger = New Logger
     Private moMail As Email = New Email
   
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub restart_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Blocks the UI thread for 10 seconds, before the log path is set, so nothing is logged
         ' during the wait.
         System.Threading.Thread.Sleep(10000)

@@ -148,8 +148,8 @@ Public Class DB
     ''' registered in the machine's configuration or GetFactory throws; an unmapped value yields an
     ''' empty name.
     ''' </summary>
-    Private Shared Function GetFactoryByProvider(ByVal oGetFactory As DB.Providers) As String
-        Select Case oGetFactory
+    Private Shared Function GetFactoryByProvider(ByVal oProvider As DB.Providers) As String
+        Select Case oProvider
             Case Providers.Odbc
                 GetFactoryByProvider = "System.Data.Odbc"
             Case Providers.OleDb

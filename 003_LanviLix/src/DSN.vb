@@ -17,7 +17,7 @@ Public Class DSN
     ''' Returns nonzero on success and zero on failure; SQLInstallerError gives the detail.
     ''' The attributes go as ANSI bytes: Mono cuts a marshaled string at its first null character.
     ''' </summary>
-    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Int32, ByVal ByValfRequest As Int32, <MarshalAs(VBByRefStr)> ByRef lpszDriver As String, ByVal lpszAttributes() As Byte) As Int32
+    Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Int32, ByVal fRequest As Int32, <MarshalAs(VBByRefStr)> ByRef lpszDriver As String, ByVal lpszAttributes() As Byte) As Int32
 
     Private Declare Function SQLInstallerError Lib "ODBCCP32.DLL" (ByVal iError As Int32, ByRef pfErrorCode As Int32, ByVal lpszErrorMsg As StringBuilder, ByVal cbErrorMsgMax As Int32, ByRef pcbErrorMsg As Int32) As Int32
 

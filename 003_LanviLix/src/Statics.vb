@@ -10,16 +10,16 @@ Public Module Statics
         End Set
     End Property
 
-    Private cRF As Object = Nothing
+    Private cRF As RequestFlow = Nothing
     Public Property RF As RequestFlow
         Get
             ' Built on first read from IxletecRoot, so set the root beforehand. The root the
             ' instance settles on then replaces the configured one.
             If cRF Is Nothing Then
                 cRF = New RequestFlow(cIxletecRoot)
-                cIxletecRoot = CType(cRF, RequestFlow).IxletecRoot
+                cIxletecRoot = cRF.IxletecRoot
             End If
-            Return CType(cRF, RequestFlow)
+            Return cRF
         End Get
         Set(value As RequestFlow)
             ' Assigning Nothing makes the next read build a fresh instance.
