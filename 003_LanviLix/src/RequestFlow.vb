@@ -905,7 +905,6 @@ Public Class RequestFlow
 
         Dim vsSource As String
         Dim sb As StringBuilder
-        Dim bufferSize As Integer
 
         On Error GoTo ErrorHandler
         vsSource = "ID_PrivateProfileGetString"
@@ -917,7 +916,7 @@ Public Class RequestFlow
 
         sb = New StringBuilder(1024)
 
-        bufferSize = API_GetPrivateProfileStringByKeyName(vsSection, vsSetting, "", sb, viKeyLength - 1, vsFileName)
+        API_GetPrivateProfileStringByKeyName(vsSection, vsSetting, "", sb, viKeyLength - 1, vsFileName)
         Return Trim$(sb.ToString())
 
 ErrorHandler:
